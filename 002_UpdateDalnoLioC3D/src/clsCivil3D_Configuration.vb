@@ -788,7 +788,7 @@ Public Class clsCivil3D_Configuration
                             If myEntry.isCurrentUser Then
                                 strError = myRegistry.UpdateKeyValue_HKCU(myEntry.KeyPath, myEntry.KeyName, myEntry.KeyValue, myEntry.KeyValueKind, True)
                             Else
-                                strError = myRegistry.UpdateKeyValue_HKLM(myEntry.KeyName, myEntry.KeyValue, CStr(myEntry.KeyValueKind), True)
+                                strError = myRegistry.UpdateKeyValue_HKLM(myEntry.KeyPath, myEntry.KeyName, myEntry.KeyValue, myEntry.KeyValueKind, True)
                             End If
                         End If
                     Next

@@ -55,6 +55,7 @@ Module modMain
     Public App_Temp_Path As String
     Public RepairsAvailable As Boolean
     Public UpdateFileChecks As Integer      'years of update files
+    Public Civil3DYear As Integer = CInt(DEFAULT_VERSION)
     'Initializes the global options, version options, and performs other tasks
 
     Public Function MainStart() As String

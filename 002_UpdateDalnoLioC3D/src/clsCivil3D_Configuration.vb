@@ -455,7 +455,7 @@ Public Class clsCivil3D_Configuration
     End Function
 
     Public Sub RemoveC3DDesktopShortcut()
-        Dim ShortcutFilename As String = System.IO.Path.GetFileName(myVersionOptions.Civil3D_Shortcut)
+        Dim ShortcutFilename As String = System.IO.Path.GetFileNameWithoutExtension(myVersionOptions.Civil3D_Shortcut)
         Using shortcuts = New clsWindowsShortcuts
             shortcuts.DesktopShortcutRemove(ShortcutFilename, clsWindowsShortcuts.DesktopShortcutType.dstBoth)
         End Using

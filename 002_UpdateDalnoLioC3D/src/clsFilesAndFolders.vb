@@ -637,14 +637,14 @@ Public Class clsFilesAndFolders
     End Function
 
     ''' <summary>
-    ''' Returns the text after the last backslash: "C:\a\b.txt" gives "b.txt", and a trailing
-    ''' backslash gives "". Forward slashes are not treated as separators.
+    ''' Returns the text after the last backslash or slash: "C:\a\b.txt" gives "b.txt", and a
+    ''' trailing separator gives "".
     ''' </summary>
     Public Function GetFolderFromPath(ByVal inPath As String) As String
         Dim ParsedPath() As String
         Dim retVal As String = ""
         Try
-            ParsedPath = inPath.Split("\"c)
+            ParsedPath = inPath.Split("\"c, "/"c)
             retVal = ParsedPath(UBound(ParsedPath))
         Catch ex As Exception
             'Leave return value as blank

@@ -51,7 +51,9 @@ Public Class clsWindowsShortcuts
     Public Function OneDrivePath() As String
         Dim result As String = ""
         Try
+            ' Environ gives Nothing, not an error, when the variable is not set.
             result = Environ("OneDrive")
+            If IsNothing(result) Then result = ""
         Catch
             result = ""
         End Try

@@ -1,12 +1,13 @@
 Imports System.Security.Principal
 
 Public Class clsWindowsSecurity
+   Implements IDisposable
 
    ''' <summary>
    ''' Only reports rights and changes nothing. Under UAC a non-elevated administrator process
    ''' returns False.
    ''' </summary>
-   Public Function MakeUserAdmin() As Boolean
+   Public Function IsUserAnAdmin() As Boolean
       Try
          Dim identity = WindowsIdentity.GetCurrent()
          Dim principal = New WindowsPrincipal(identity)
@@ -38,5 +39,22 @@ Public Class clsWindowsSecurity
 
       myApp = Nothing
    End Sub
+
+#Region "IDisposable Support"
+   Private disposedValue As Boolean
+
+   Protected Overridable Sub Dispose(disposing As Boolean)
+      If Not Me.disposedValue Then
+      End If
+      Me.disposedValue = True
+   End Sub
+
+   ' This code added by Visual Basic to correctly implement the disposable pattern.
+   Public Sub Dispose() Implements IDisposable.Dispose
+      ' Do not change this code.  Put cleanup code in Dispose(disposing As Boolean) above.
+      Dispose(True)
+   End Sub
+
+#End Region
 
 End Class

@@ -9,6 +9,7 @@ Module modMain
     Public myLog As clsLogFile
     Private LOG_FILENAME As String = My.Application.Info.Title & ".log"
     Public myAppOptions As clsAppOptions
+    Public myGlobalOptions As clsAppOptions.GlobalOptions
     Public myDialog As clsFormDialogs
     Public App_Temp_Path As String
 

@@ -384,7 +384,7 @@ Public Class clsAppOptions
                             ' year, e.g. "2026=R25.1", not from the per-version section.
                             .Civil3DVersionID = myDefaults.GetINIString(iniFilename, INI_SECTION_VERSION, intVersion.ToString, "R25.1")
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D Version ID = " & .Civil3DVersionID)
-                            .Civil3DRegistryFolder = myDefaults.GetINIString(iniFilename, INI_SECTION_REGISTRY, intVersion.ToString, "C:\DalnoLio\Downloads")
+                            .Civil3DRegistryFolder = myDefaults.GetINIString(iniFilename, INI_SECTION_REGISTRY, intVersion.ToString, "ACAD-9100:409")
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D Registry Folder = " & .Civil3DRegistryFolder)
                             .Civil3D_Shortcut = myDefaults.GetINIString(iniFilename, strSection, "Civil3D_Shortcut", "")  'Shortcut to Civil 3D
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil3D_Shortcut = " & .Civil3D_Shortcut)

@@ -569,7 +569,9 @@ Public Class clsCivil3D_Configuration
         Dim strError As String = ""
         If myGlobalOptions.AddDesktopIcon Then
             Using myShortcut As New clsWindowsShortcuts
-                strError = CStr(myShortcut.DesktopShortcutRemove("Update DalnoLio C3D", clsWindowsShortcuts.DesktopShortcutType.dstBoth))
+                If Not myShortcut.DesktopShortcutRemove("Update DalnoLio C3D", clsWindowsShortcuts.DesktopShortcutType.dstBoth) Then
+                    strError = "Cannot remove the Update DalnoLio C3D desktop shortcut"
+                End If
             End Using
         End If
 

@@ -350,6 +350,7 @@ Public Class clsFilesAndFolders
                 SetFolderReadAccess(FoldersList(iFile), False)
                 Call DeleteFolder(FoldersList(iFile))
             Next iFile
+            Directory.Delete(inPath)
 
             Return True
 

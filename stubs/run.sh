@@ -11,7 +11,7 @@ out=bin/Debug/net48
 mkdir -p "$run/temp" "$run/appdata" "$run/localappdata" "$run/home/Desktop" "$run/www" \
     "$run/C:/Program Files/Privolix DOT/Update DalnoLio C3D"
 export TEMP=$run/temp APPDATA=$run/appdata LOCALAPPDATA=$run/localappdata HOME=$run/home
-export MONO_IOMAP=all PATH=$root/stubs/hosts/bin:$PATH
+export MONO_IOMAP=all PATH=$root/stubs/hosts/path:$PATH
 
 cd "$root/stubs/kit/2026" && rm -f "$run/www/DalnoLioC3D2026.zip" && python3 -m zipfile -c "$run/www/DalnoLioC3D2026.zip" Stnd
 cd "$root/stubs/kit/apps" && rm -f "$run/www/apps.zip" && python3 -m zipfile -c "$run/www/apps.zip" Apps

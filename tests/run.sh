@@ -14,7 +14,7 @@ runner=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')x
 sandbox=$(mktemp -d)
 trap 'rm -rf "$sandbox"' EXIT
 mkdir -p "$sandbox/home/Desktop"
-export HOME=$sandbox/home TEMP=$sandbox TMPDIR=$sandbox MONO_IOMAP=all PATH=$root/stubs/hosts/bin:$PATH
+export HOME=$sandbox/home TEMP=$sandbox TMPDIR=$sandbox MONO_IOMAP=all PATH=$root/stubs/hosts/path:$PATH
 cd tests/bin/Debug/net48
 set +e
 xvfb-run -a mono "$runner" Tests.dll -noshadow -parallel none "$@" | tee "$sandbox/tests.log"

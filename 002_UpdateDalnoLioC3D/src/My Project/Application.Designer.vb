@@ -2,6 +2,7 @@ Namespace My
 
     ''' <summary>
     ''' Starts the program with frmMain as its main form; the program ends when that form closes.
+    ''' The remover and the upgrader take this file by link, each with its own frmMain.
     ''' </summary>
     Partial Friend Class MyApplication
 
@@ -13,7 +14,7 @@ Namespace My
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.Update_DalnoLio_C3D.frmMain
+            Me.MainForm = My.Forms.frmMain
         End Sub
     End Class
 

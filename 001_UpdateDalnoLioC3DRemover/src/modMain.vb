@@ -2,7 +2,6 @@ Imports System.IO
 
 Module modMain
 
-    Public Const APP_NAME As String = "Update DalnoLio C3D - Remover"
     Public Const DEFAULT_VERSION As String = "2026"
     Public Const DEFAULT_INI As String = "StandardDesktopConfiguration.ini"
 

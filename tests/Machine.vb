@@ -62,15 +62,11 @@ Friend Class Machine
 
     ''' <summary>Sets a key of the programs' INI, in the given section when the INI lacks it.</summary>
     Public Sub SetIni(key As String, value As String, Optional section As String = "C3D_2026_OPTIONS")
-        SetIniKey(IniFile, section, key, value)
-    End Sub
-
-    Public Shared Sub SetIniKey(iniPath As String, section As String, key As String, value As String)
-        Dim text As String = File.ReadAllText(iniPath)
+        Dim text As String = File.ReadAllText(IniFile)
         Dim line As New Regex("^" & key & "=.*$", RegexOptions.Multiline)
         text = If(line.IsMatch(text), line.Replace(text, key & "=" & value),
                   text.Replace("[" & section & "]", "[" & section & "]" & vbLf & key & "=" & value))
-        File.WriteAllText(iniPath, text)
+        File.WriteAllText(IniFile, text)
     End Sub
 
     ''' <summary>Zips the kit and the apps into Www, as the standards web server has them.</summary>
@@ -119,7 +115,7 @@ Friend Class Machine
         Return File.ReadAllText(P("TEMP", "Privolix DOT", title, title & ".log"))
     End Function
 
-    Public Shared Sub ZipFolder(folder As String, zipFilename As String)
+    Private Shared Sub ZipFolder(folder As String, zipFilename As String)
         Using zip As New ZipFile
             zip.AddDirectory(folder)
             zip.Save(zipFilename)

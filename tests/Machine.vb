@@ -35,7 +35,6 @@ Friend Class Machine
         For Each name In {"update2026.txt", "whatsnew.html"}
             File.Copy(P("kit", name), Path.Combine(Www, name))
         Next
-        File.WriteAllText(Path.Combine(Bin, "Update DalnoLio C3D.lnk"), "the updater's own shortcut")
         File.WriteAllText(IniFile, File.ReadAllText(Path.Combine(Stubs, "StandardDesktopConfiguration.ini")).
             Replace("@ROOT@/run", Root).Replace("@ROOT@", Path.GetDirectoryName(Stubs)).Replace("http://127.0.0.1:8765", Www))
         If initialized Then

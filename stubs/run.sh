@@ -10,6 +10,8 @@ run=$root/run
 out=bin/Debug/net48
 mkdir -p "$run/temp" "$run/appdata" "$run/localappdata" "$run/home/Desktop" "$run/www" \
     "$run/C:/Program Files/Privolix DOT/Update DalnoLio C3D"
+# File.Exists looks for the install folder under its whole name, File.Copy writes into the folders.
+ln -sfn "C:/Program Files/Privolix DOT/Update DalnoLio C3D" "$run/C:\\Program Files\\Privolix DOT\\Update DalnoLio C3D"
 export TEMP=$run/temp APPDATA=$run/appdata LOCALAPPDATA=$run/localappdata HOME=$run/home
 export MONO_IOMAP=all PATH=$root/stubs/hosts/path:$PATH
 

@@ -5,7 +5,10 @@ Imports Upgrader = Upgrade_Update_DalnoLio_C3D
 ''' </summary>
 Public Class UpgraderTests
 
-    ''' <summary>DEFAULT_INSTALL_PATH, which Mono takes as folders below the working folder.</summary>
+    ''' <summary>
+    ''' DEFAULT_INSTALL_PATH, which File.Copy takes as folders below the working folder and File.Exists
+    ''' as one folder of its whole name there: Upgrade links that name to the folders, as stubs/run.sh does.
+    ''' </summary>
     Private Const INSTALL_FOLDER As String = "C:/Program Files/Privolix DOT/Update DalnoLio C3D"
 
     ''' <summary>
@@ -22,6 +25,7 @@ Public Class UpgraderTests
         End If
         File.WriteAllText(Path.Combine(Machine.Bin, "Upgrade Update DalnoLio C3D.ini"), "[UPGRADE_OPTIONS]" & vbLf & "SourcePath=" & zipFilename & vbLf)
         Directory.CreateDirectory(INSTALL_FOLDER)
+        Machine.Run("ln", "-sfn """ & INSTALL_FOLDER & """ """ & INSTALL_FOLDER.Replace("/", "\") & """")
         Dim form As Upgrader.frmMain = Upgrader.My.MyProject.Forms.frmMain
         form.Show()
         Try
@@ -37,6 +41,7 @@ Public Class UpgraderTests
         Dim pc As New Machine()
         Dim files = {"Update DalnoLio C3D - Remover.exe", "Update DalnoLio C3D - User's Guide.pdf", "Update DalnoLio C3D.exe"}
         Assert.Equal({"Upgrade complete", "Old Version: 0.0.0.0 - New Version: 1.0.0.0"}, Upgrade(pc, files))
+        Assert.Equal("Old Version: 1.0.0.0 - New Version: 1.0.0.0", Upgrade(pc, files)(1))
         Assert.Equal(files, Directory.GetFiles(INSTALL_FOLDER).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name))
         Assert.Contains("Upgrade complete", pc.Log("Upgrade Update DalnoLio C3D"))
     End Sub

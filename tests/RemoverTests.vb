@@ -41,10 +41,13 @@ Public Class RemoverTests
         Assert.Contains("End of log file for: Update DalnoLio C3D - Remover", log)
     End Sub
 
-    ' Job 8, with the registry profile found under the default PROFILE_FOLDERS
+    ' Job 8, with the registry profile found under the default PROFILE_FOLDERS, and a section whose
+    ' Target is blank passed over
     <Fact>
     Public Sub Remove_TakesAwayAllThatTheUpdaterDeployed()
         Dim pc As New Machine()
+        Dim kitIni As String = Path.Combine(pc.Kit, "DalnoLio.bundle", "Res", "deploywiconfig.ini")
+        File.WriteAllText(kitIni, File.ReadAllText(kitIni).Replace("SECTIONS=3", "SECTIONS=4").Replace("3=SHORTCUT", "3=SHORTCUT" & vbLf & "4=BLANK") & vbLf & "[BLANK]" & vbLf & "Source=Template" & vbLf & "Target=" & vbLf)
         pc.Serve()
         Machine.Deploy(Function(form) form.btnInstall)
         Registry.CurrentUser.CreateSubKey(Machine.PROFILE_KEY).SetValue("ACAD", "profile")

@@ -30,6 +30,10 @@ Public Class UpdaterTests
             Assert.Equal("Select version(s) to install", form.lblMinor.Text)
             Assert.True(form.btnWhatsNew.Visible)
             Assert.False(form.btnRepair.Visible)
+            Using config As New Updater.clsCivil3D_Configuration
+                config.SetVersion(2026)
+                Assert.True(config.IsProfileInstalled("C3D_Imperial"))
+            End Using
         Finally
             form.btnExit.PerformClick()
         End Try
@@ -218,13 +222,13 @@ Public Class UpdaterTests
         Assert.False(File.Exists(pc.DeployedIni))
     End Sub
 
-    ' CONFIGURATION: ClearFirst empties a target first, Overwrite=False keeps a target file, and
-    ' CreateFolder=False copies nothing into a folder that is missing
+    ' CONFIGURATION: ClearFirst empties a target first, Overwrite=False keeps a target file,
+    ' CreateFolder=False copies nothing into a folder that is missing, and a blank Target nothing
     <Fact>
     Public Sub Sections_TheirFlagsDecideWhatIsCopied()
         Dim pc As New Machine()
         File.WriteAllText(Path.Combine(pc.Kit, "DalnoLio.bundle", "Res", "deploywiconfig.ini"), String.Join(vbCrLf,
-            "[CONFIGURATION]", "SECTIONS=3", "1=BUNDLE", "2=TEMPLATE", "3=MISSING",
+            "[CONFIGURATION]", "SECTIONS=4", "1=BUNDLE", "2=TEMPLATE", "3=MISSING", "4=BLANK", "[BLANK]", "Source=Template", "Target=",
             "[BUNDLE]", "Source=DalnoLio.bundle", "Target=%APPDATA%\Autodesk\ApplicationPlugins\DalnoLio.bundle",
             "[TEMPLATE]", "Source=Template\DalnoLio.dwt", "Target=%APPDATA%\Autodesk\Template\DalnoLio.dwt", "ClearFirst=False", "Overwrite=False",
             "[MISSING]", "Source=Template", "Target=%APPDATA%\Autodesk\Missing", "CreateFolder=False"))
@@ -286,6 +290,45 @@ Public Class UpdaterTests
             Assert.Equal({"C:\DalnoLio\Stnd", "say ""hi""", 31}, {key.GetValue("Path"), key.GetValue("Quote"), key.GetValue("Count")})
         End Using
         Assert.Equal("2026", Registry.LocalMachine.OpenSubKey("SOFTWARE\DalnoLio").GetValue("Kit"))
+
+        ' A key that can't be made fails the update, though a later entry is set
+        pc = New Machine()
+        File.WriteAllLines(Path.Combine(pc.Kit, "profile.reg"), {"[HKEY_CURRENT_USER\Software\DalnoLio\" & New String("k"c, 300) & "]",
+            "[HKEY_CURRENT_USER\Software\DalnoLio\Reg]", """Kit""=""2026"""})
+        pc.DownloadedOnly()
+        Dim updater = Start()
+        Try
+            updater.btnRepair.PerformClick()
+            Assert.Equal("Install(Update) failed for Civil 3D 2026", updater.lblMajor.Text)
+        Finally
+            Close(updater)
+        End Try
+    End Sub
+
+    ' The list helpers act on the rows they name: every row that cannot be updated loses its
+    ' selection, and a list box entry is deselected or removed by its text
+    <Fact>
+    Public Sub FormDialogs_ActOnTheRowsTheyName()
+        Using dialogs As New Updater.clsFormDialogs, form As New Form
+            Dim lv As New ListView With {.MultiSelect = True}
+            Dim lb As New ListBox With {.SelectionMode = SelectionMode.MultiExtended}
+            form.Controls.AddRange({lv, lb})
+            form.Show()
+            For Each status In {"Installed", "Installed", "Up to date"}
+                dialogs.ListView_Item_Add(New List(Of String) From {"Civil 3D 2026", "True", "True", status, "", ""}, lv, New Label)
+                lv.Items(lv.Items.Count - 1).Selected = True
+            Next
+            dialogs.ListView_UnSelectDisabledLine(lv)
+            Assert.Equal({2}, lv.SelectedIndices.Cast(Of Integer)())
+
+            lb.Items.AddRange({"a", "b", "c"})
+            lb.SetSelected(0, True)
+            lb.SetSelected(2, True)
+            dialogs.ListBoxItems_SelectText(lb, False, "c")
+            Assert.Equal({"a"}, dialogs.ListBoxItems_Get(lb, True))
+            dialogs.ListBoxItems_RemoveItem(lb, "b")
+            Assert.Equal({"a", "c"}, dialogs.ListBoxItems_Get(lb))
+        End Using
     End Sub
 
 End Class

@@ -121,14 +121,14 @@ Public Class clsAppOptions
                 .ScriptToRunAfterDownload = ""
                 .ScriptToRunBeforeDownload = ""
 
-                .StateKit_SourceZIP = "http://standards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip"
+                .StateKit_SourceZIP = "https://standards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip"
                 .StateKitProfileName = "2026wisdot"
 
                 .StateKitFolder_Download = "DalnoLio_" & VersionYear.ToString
 
                 .StateKitIni_Download = "Stnd\C3D2026_Local\C3D2026_bundle\Wi25.1.bundle\Res\deploywiconfig.ini"
                 Using mylink As New clsWindowsShortcuts
-                    .StateKit_DateFile = mylink.ExpandEnvironmentVariable("http://standards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt")
+                    .StateKit_DateFile = mylink.ExpandEnvironmentVariable("https://standards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt")
                     .StateKitIni_Deployed = mylink.ExpandEnvironmentVariable("%AppData%\Autodesk\ApplicationPlugins\Wi25.1.bundle\Res\deploywiconfig.ini")
                 End Using
 
@@ -229,6 +229,8 @@ Public Class clsAppOptions
             For Each VersionYear In myVersionList
 
                 myLog.WriteLine(vbTab & "-> " & VersionYear.ToString)
+                ' Each version starts empty, so none keeps the values of the version before it.
+                myAppParams = New VersionOptions
 
                 'initialize Civil 3D versions
                 myC3DInit.SetVersionDefault(VersionYear, clsCivil3D_Initalization.Civil3DProfile.Imperial)
@@ -292,14 +294,14 @@ Public Class clsAppOptions
                         .StateKitProfileName = myIniFile.GetINIString(iniFilename, iniFileSection, "ProfileName", "2026wisdot")
                         myLog.WriteLine(vbTab & vbTab & ">>> StateKitProfileName = " & .StateKitProfileName)
 
-                        .StateKit_SourceZIP = myIniFile.GetINIString(iniFilename, iniFileSection, "StateKit_SourceZIP", "http://standards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip")
+                        .StateKit_SourceZIP = myIniFile.GetINIString(iniFilename, iniFileSection, "StateKit_SourceZIP", "https://standards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip")
 
                         Using mylink As New clsWindowsShortcuts
                             .StateKit_SourceZIP = mylink.ExpandEnvironmentVariable(.StateKit_SourceZIP)
                         End Using
                         myLog.WriteLine(vbTab & vbTab & ">>> StateKit_SourceZIP = " & .StateKit_SourceZIP)
 
-                        .StateKit_DateFile = myIniFile.GetINIString(iniFilename, iniFileSection, "StateKit_DateFile", "http://standards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt")
+                        .StateKit_DateFile = myIniFile.GetINIString(iniFilename, iniFileSection, "StateKit_DateFile", "https://standards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt")
 
                         Using mylink As New clsWindowsShortcuts
                             .StateKit_DateFile = mylink.ExpandEnvironmentVariable(.StateKit_DateFile)

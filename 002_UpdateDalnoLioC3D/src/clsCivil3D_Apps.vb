@@ -16,7 +16,7 @@ Public Class clsCivil3D_Apps
 
     Public Sub SetDefaults()
         With myC3DAppParams
-            .Apps_SourceZip = "http://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip"
+            .Apps_SourceZip = "https://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip"
             .AppsFolder = "Apps"
             .AppsShortcut = "C:\DalnoLio\Stnd\Apps\DalnoLio Civil 3D Apps.lnk"
             .IniFilename = ""
@@ -43,7 +43,7 @@ Public Class clsCivil3D_Apps
                     .AppsFolder = myIniFile.GetINIString(iniFilename, iniFileSection, "AppsFolder", "Apps")
                     myLog.WriteLine(vbTab & vbTab & ">>> AppsFolder = " & .AppsFolder.ToString)
 
-                    .Apps_SourceZip = myIniFile.GetINIString(iniFilename, iniFileSection, "Apps_SourceZip", "http://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip")
+                    .Apps_SourceZip = myIniFile.GetINIString(iniFilename, iniFileSection, "Apps_SourceZip", "https://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip")
                     myLog.WriteLine(vbTab & vbTab & ">>> Apps_SourceZip = " & .Apps_SourceZip.ToString)
 
                     .AppsShortcut = myIniFile.GetINIString(iniFilename, iniFileSection, "AppsShortcut", "C:\DalnoLio\Stnd\Apps\DalnoLio Civil 3D Apps.lnk")

@@ -98,6 +98,7 @@ Public Class clsCivil3D_Configuration
             Using myShortcuts As New clsWindowsShortcuts
                 .ProfileUserPath = myShortcuts.ExpandEnvironmentVariable(.ProfileUserPath)
             End Using
+            Me.CurrentVersionProfile = .ProfileUserPath
 
             If Not IsNothing(myVersionOptions.StateKitProfileName) Then
                 .ProfileRegistryPath = .ProfileRegistryPath & "<<" & myVersionOptions.StateKitProfileName & ">>"
@@ -618,7 +619,7 @@ Public Class clsCivil3D_Configuration
                     .WriteLine(vbTab & vbTab & "--> Name: " & mySection.SectionName)
                     .WriteLine(vbTab & vbTab & "--> Source: " & mySection.SourceFullPath)
                     .WriteLine(vbTab & vbTab & "--> Target: " & mySection.TargetPath)
-                    If System.IO.Path.GetExtension(mySection.TargetPath).ToLower = ".lnk" And InStr(System.IO.Path.GetDirectoryName(mySection.TargetPath), "Desktop") > 0 Then
+                    If LCase(System.IO.Path.GetExtension(mySection.TargetPath)) = ".lnk" AndAlso InStr(System.IO.Path.GetDirectoryName(mySection.TargetPath), "Desktop") > 0 Then
                         isSpecialShortcut = True
                         If mySection.TargetPath.Contains(My.Application.Info.Title) Then
                             isDesktopIconInstallerShortcut = myGlobalOptions.AddDesktopIcon
@@ -793,6 +794,7 @@ Public Class clsCivil3D_Configuration
                                 strError = myRegistry.UpdateKeyValue_HKLM(myEntry.KeyPath, myEntry.KeyName, myEntry.KeyValue, myEntry.KeyValueKind, True)
                             End If
                         End If
+                        If strError.Length > 0 Then Exit For
                     Next
                     If strError.Length > 0 Then Return strError
                 End Using
@@ -952,7 +954,7 @@ Public Class clsCivil3D_Configuration
                     .WriteLine(vbTab & vbTab & "--> Create: " & mySection.CreateFolder.ToString)
                     .WriteLine(vbTab & vbTab & "--> ClearFirst: " & mySection.ClearFirst.ToString)
                     .WriteLine(vbTab & vbTab & "--> Overwrite: " & mySection.Overwrite.ToString)
-                    If System.IO.Path.GetExtension(mySection.TargetPath).ToLower = ".lnk" And InStr(System.IO.Path.GetDirectoryName(mySection.TargetPath), "Desktop") > 0 Then
+                    If LCase(System.IO.Path.GetExtension(mySection.TargetPath)) = ".lnk" AndAlso InStr(System.IO.Path.GetDirectoryName(mySection.TargetPath), "Desktop") > 0 Then
                         isSpecialShortcut = True
                         If mySection.TargetPath.Contains(My.Application.Info.Title) Then
                             isDesktopIconInstallerShortcut = myGlobalOptions.AddDesktopIcon

@@ -165,12 +165,10 @@ Public Class clsCivil3D_Initalization
         For Each p As Process In myProcesses
             If p.ProcessName = C3D_EXE_NAME Then
                 Try
-                    ' The first module is the executable. On the first process whose modules
-                    ' cannot be read, the paths gathered so far are returned and later processes
-                    ' are not checked.
+                    ' The first module is the executable. A process whose modules cannot be read
+                    ' is passed over, and the later processes are still checked.
                     myModules.Add(p.Modules(0).FileName)
                 Catch ex As Exception
-                    Return myModules
                 End Try
             End If
 
@@ -190,7 +188,7 @@ Public Class clsCivil3D_Initalization
         ' existing drawing is appended after them.
         Dim args As String = ""
         If File.Exists(dwgFilename) Then
-            args = myC3D.ProfileImperial & " """ & dwgFilename & ""
+            args = myC3D.ProfileImperial & " """ & dwgFilename & """"
         Else
             args = myC3D.ProfileImperial
         End If
@@ -222,7 +220,11 @@ Public Class clsCivil3D_Initalization
         Dim myProcesses() As Process = Process.GetProcesses
         For Each myProcess As Process In myProcesses
             If myProcess.ProcessName = C3D_EXE_NAME Then
-                cPath = myProcess.Modules(0).FileName
+                Try
+                    cPath = myProcess.Modules(0).FileName
+                Catch ex As Exception
+                    Return False 'cannot read which release the process is
+                End Try
                 hold = False
                 If AllVersions Then
                     hold = True
@@ -426,7 +428,11 @@ Public Class clsCivil3D_Initalization
         Dim myProcesses() As Process = Process.GetProcesses
         For Each myProcess As Process In myProcesses
             If myProcess.ProcessName = SSA_EXE_NAME Then
-                cPath = myProcess.Modules(0).FileName
+                Try
+                    cPath = myProcess.Modules(0).FileName
+                Catch ex As Exception
+                    Return False 'cannot read which release the process is
+                End Try
                 hold = False
                 If AllVersions Then
                     hold = True

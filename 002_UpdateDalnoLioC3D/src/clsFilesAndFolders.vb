@@ -97,7 +97,8 @@ Public Class clsFilesAndFolders
                 If Not Directory.Exists(NewTargetFolder) Then
                     MsgBox("Output folder was not created: " & NewTargetFolder, MsgBoxStyle.Exclamation, Application.ProductName)
                 Else
-                    outStatus = CopyFolder(ThisTemplateFolder, NewTargetFolder, templateFolderName, newFolderName)
+                    ' A failed copy gives a negative count, so only a positive count is success.
+                    outStatus = CopyFolder(ThisTemplateFolder, NewTargetFolder, templateFolderName, newFolderName) > 0
                 End If
             End If
         Catch ex As Exception
@@ -528,108 +529,110 @@ Public Class clsFilesAndFolders
         myLog.WriteLine("Deleting files listed in: " & ListFilename)
 
         inFileStream = New StreamReader(ListFilename)
+        ' Finally closes the list file also when an entry ends the run early.
+        Try
+            While inFileStream.EndOfStream = False
 
-        While inFileStream.EndOfStream = False
-
-            TempItem = inFileStream.ReadLine
-            myLog.WriteLine(vbTab & TempItem)
-            If InStr(TempItem, "%") > 0 Then
-                Try
-                    ' Exactly one %NAME% pair is expected, which makes Split return three parts.
-                    ' With a single % the third part is missing, so this throws and the message is
-                    ' returned. With more pairs, everything from the third % onward is dropped. An
-                    ' unset variable gives "" from Environ.
-                    Dim subFolders = Split(TempItem, "%")
-                    'Assume a string with 2 percent symbols.
-                    TempItem = subFolders(0) & Environ(subFolders(1)) & subFolders(2)
-                    myLog.WriteLine(vbTab & vbTab & "Replaced Windows variable %" & subFolders(1) & "% with" & Environ(subFolders(1)))
-                Catch ex As Exception
-                    Return ex.Message
-                End Try
-            End If
-
-            ' The prefix is stripped so that RemoveKeyPath_HKCU receives a path relative to
-            ' HKEY_CURRENT_USER.
-            If StrComp(Left$(TempItem, 18), "HKEY_CURRENT_USER\") = 0 Then
-                TempItem = Mid(TempItem, 19)
-                IsRegistryKey = True
-            ElseIf StrComp(Left$(TempItem, 20), "\\HKEY_CURRENT_USER\") = 0 Then
-                TempItem = Mid(TempItem, 21)
-                IsRegistryKey = True
-            Else
-                IsRegistryKey = False
-            End If
-
-            myLog.WriteLine(vbTab & vbTab & "File entry is a Registry Key? -> " & IsRegistryKey.ToString)
-
-            If InStr(TempItem, "*") > 0 Then
-                HasWildcard = True
-            Else
-                HasWildcard = False
-            End If
-            myLog.WriteLine(vbTab & vbTab & "File entry Contains a Wildcard? -> " & HasWildcard.ToString)
-
-            If IsRegistryKey Then
-                myLog.WriteLine(vbTab & vbTab & "Removing registry key")
-                'RemoveKey path returns a blank string "" if no errors, or an error messages if not.
-                'TempItem ends in either a key name or a value name. Removing the key also removes all the values within.
-                Using registry As New clsRegistry
-                    regKeyStatus = registry.RemoveKeyPath_HKCU(TempItem)
-                End Using
-
-                ' The first failing entry ends the run and returns its message. Later lines of the
-                ' list are not processed.
-                If regKeyStatus.Length > 0 Then
-                    myLog.WriteError(regKeyStatus, "clsFilesAndFolders", "DeleteFilesFromListFile")
-                    Return regKeyStatus
+                TempItem = inFileStream.ReadLine
+                myLog.WriteLine(vbTab & TempItem)
+                If InStr(TempItem, "%") > 0 Then
+                    Try
+                        ' Exactly one %NAME% pair is expected, which makes Split return three parts.
+                        ' With a single % the third part is missing, so this throws and the message is
+                        ' returned. With more pairs, everything from the third % onward is dropped. An
+                        ' unset variable gives "" from Environ.
+                        Dim subFolders = Split(TempItem, "%")
+                        'Assume a string with 2 percent symbols.
+                        TempItem = subFolders(0) & Environ(subFolders(1)) & subFolders(2)
+                        myLog.WriteLine(vbTab & vbTab & "Replaced Windows variable %" & subFolders(1) & "% with" & Environ(subFolders(1)))
+                    Catch ex As Exception
+                        Return ex.Message
+                    End Try
                 End If
-            Else
-                Select Case True
-                    Case HasWildcard
-                        Dim SearchPath = System.IO.Path.GetDirectoryName(TempItem)
-                        Dim Filename = System.IO.Path.GetFileName(TempItem)
-                        ' Only the file name part may hold wildcards; it becomes the GetFiles
-                        ' search pattern within the folder part. GetFiles is outside the Try, so a
-                        ' missing folder raises an exception to the caller.
-                        Dim MyFiles = System.Linq.Enumerable.ToList(Of String)(System.IO.Directory.GetFiles(SearchPath, Filename))
-                        Try
-                            For Each tempFile In MyFiles
-                                If File.Exists(tempFile) Then
-                                    myLog.WriteLine(vbTab & vbTab & "Removing files from wildcard list")
-                                    myLog.WriteLine(vbTab & vbTab & vbTab & tempFile)
-                                    File.Delete(tempFile)
-                                End If
-                            Next
-                        Catch ex As Exception
-                            myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
-                            Return ex.Message
-                        End Try
-                    ' A file match is tested before a folder match, and a folder entry is deleted
-                    ' with all its contents. An entry that matches none of the cases is skipped
-                    ' without a message.
-                    Case File.Exists(TempItem)
-                        Try
-                            myLog.WriteLine(vbTab & vbTab & "Removing file")
-                            File.Delete(TempItem)
-                        Catch ex As Exception
-                            myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
-                            Return ex.Message
-                        End Try
-                    Case Directory.Exists(TempItem)
-                        Try
-                            myLog.WriteLine(vbTab & vbTab & "File entry is a Folder")
-                            myLog.WriteLine(vbTab & vbTab & vbTab & "Removing all files from folder")
-                            System.IO.Directory.Delete(TempItem, True)
-                        Catch ex As Exception
-                            myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
-                            Return ex.Message
-                        End Try
-                End Select
-            End If
 
-        End While
+                ' The prefix is stripped so that RemoveKeyPath_HKCU receives a path relative to
+                ' HKEY_CURRENT_USER.
+                If StrComp(Left$(TempItem, 18), "HKEY_CURRENT_USER\") = 0 Then
+                    TempItem = Mid(TempItem, 19)
+                    IsRegistryKey = True
+                ElseIf StrComp(Left$(TempItem, 20), "\\HKEY_CURRENT_USER\") = 0 Then
+                    TempItem = Mid(TempItem, 21)
+                    IsRegistryKey = True
+                Else
+                    IsRegistryKey = False
+                End If
 
-        inFileStream.Close()
+                myLog.WriteLine(vbTab & vbTab & "File entry is a Registry Key? -> " & IsRegistryKey.ToString)
+
+                If InStr(TempItem, "*") > 0 Then
+                    HasWildcard = True
+                Else
+                    HasWildcard = False
+                End If
+                myLog.WriteLine(vbTab & vbTab & "File entry Contains a Wildcard? -> " & HasWildcard.ToString)
+
+                If IsRegistryKey Then
+                    myLog.WriteLine(vbTab & vbTab & "Removing registry key")
+                    'RemoveKey path returns a blank string "" if no errors, or an error messages if not.
+                    'TempItem ends in either a key name or a value name. Removing the key also removes all the values within.
+                    Using registry As New clsRegistry
+                        regKeyStatus = registry.RemoveKeyPath_HKCU(TempItem)
+                    End Using
+
+                    ' The first failing entry ends the run and returns its message. Later lines of the
+                    ' list are not processed.
+                    If regKeyStatus.Length > 0 Then
+                        myLog.WriteError(regKeyStatus, "clsFilesAndFolders", "DeleteFilesFromListFile")
+                        Return regKeyStatus
+                    End If
+                Else
+                    Select Case True
+                        Case HasWildcard
+                            Dim SearchPath = System.IO.Path.GetDirectoryName(TempItem)
+                            Dim Filename = System.IO.Path.GetFileName(TempItem)
+                            ' Only the file name part may hold wildcards; it becomes the GetFiles
+                            ' search pattern within the folder part. GetFiles is outside the Try, so a
+                            ' missing folder raises an exception to the caller.
+                            Dim MyFiles = System.Linq.Enumerable.ToList(Of String)(System.IO.Directory.GetFiles(SearchPath, Filename))
+                            Try
+                                For Each tempFile In MyFiles
+                                    If File.Exists(tempFile) Then
+                                        myLog.WriteLine(vbTab & vbTab & "Removing files from wildcard list")
+                                        myLog.WriteLine(vbTab & vbTab & vbTab & tempFile)
+                                        File.Delete(tempFile)
+                                    End If
+                                Next
+                            Catch ex As Exception
+                                myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
+                                Return ex.Message
+                            End Try
+                        ' A file match is tested before a folder match, and a folder entry is deleted
+                        ' with all its contents. An entry that matches none of the cases is skipped
+                        ' without a message.
+                        Case File.Exists(TempItem)
+                            Try
+                                myLog.WriteLine(vbTab & vbTab & "Removing file")
+                                File.Delete(TempItem)
+                            Catch ex As Exception
+                                myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
+                                Return ex.Message
+                            End Try
+                        Case Directory.Exists(TempItem)
+                            Try
+                                myLog.WriteLine(vbTab & vbTab & "File entry is a Folder")
+                                myLog.WriteLine(vbTab & vbTab & vbTab & "Removing all files from folder")
+                                System.IO.Directory.Delete(TempItem, True)
+                            Catch ex As Exception
+                                myLog.WriteError(ex.Message, "clsFilesAndFolders", "DeleteFilesFromListFile")
+                                Return ex.Message
+                            End Try
+                    End Select
+                End If
+
+            End While
+        Finally
+            inFileStream.Close()
+        End Try
         myLog.WriteLine("File deletion completed")
         myLog.WriteLine("#########################################################################")
         myLog.WriteLine("")

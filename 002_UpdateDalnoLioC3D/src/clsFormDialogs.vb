@@ -96,17 +96,19 @@ Public Class clsFormDialogs : Implements IDisposable
 
         Try
             If lv.SelectedItems.Count > 0 Then
-                For i As Integer = 0 To lv.SelectedItems.Count - 1
+                ' Walked backwards, and each row coloured before it is deselected, because
+                ' deselecting a row takes it out of SelectedItems.
+                For i As Integer = lv.SelectedItems.Count - 1 To 0 Step -1
                     Select Case True
                         Case Not CBool(lv.SelectedItems.Item(i).SubItems(COLUMN_INSTALLED).Text)
-                            lv.SelectedItems.Item(i).Selected = False
                             lv.SelectedItems.Item(i).BackColor = COLOR_NOTSELECTED
+                            lv.SelectedItems.Item(i).Selected = False
                         Case lv.SelectedItems.Item(i).SubItems(COLUMN_STATUS).Text = "Not Installed/Not Available"
-                            lv.SelectedItems.Item(i).Selected = False
                             lv.SelectedItems.Item(i).BackColor = COLOR_NOTSELECTED
+                            lv.SelectedItems.Item(i).Selected = False
                         Case lv.SelectedItems.Item(i).SubItems(COLUMN_STATUS).Text = "Installed"
-                            lv.SelectedItems.Item(i).Selected = False
                             lv.SelectedItems.Item(i).BackColor = COLOR_NOTSELECTED
+                            lv.SelectedItems.Item(i).Selected = False
                         Case Else
                             lv.SelectedItems.Item(i).Selected = True
                     End Select
@@ -151,7 +153,7 @@ Public Class clsFormDialogs : Implements IDisposable
     Public Sub ListBoxItems_RemoveItem(lBox As ListBox, strEntry As String)
 
         lBox.SelectedItem = strEntry
-        lBox.Items.Remove(lBox.SelectedItem)
+        lBox.Items.Remove(strEntry)
 
     End Sub
 
@@ -172,7 +174,7 @@ Public Class clsFormDialogs : Implements IDisposable
     Public Sub ListBoxItems_SelectText(lBox As ListBox, bValue As Boolean, strEntry As String)
 
         lBox.SelectedItem = strEntry
-        If Not bValue AndAlso lBox.SelectedIndex >= 0 Then lBox.SetSelected(lBox.SelectedIndex, False)
+        If Not bValue AndAlso lBox.Items.IndexOf(strEntry) >= 0 Then lBox.SetSelected(lBox.Items.IndexOf(strEntry), False)
 
 
     End Sub

@@ -114,9 +114,9 @@ Public Class clsLogFile : Implements IDisposable
                 ' Obtain File Name
                 Dim strArr() As String
                 ' Parts 0 and 1 are padded to two digits and placed after part 2, giving
-                ' year-month-day from a month/day/year short date. That way the file names sort by
-                ' date.
-                strArr = Split(Now.ToShortDateString, "/")
+                ' year-month-day from a month/day/year date, whatever the culture's own date
+                ' format. That way the file names sort by date.
+                strArr = Split(Now.ToString("M/d/yyyy", Globalization.CultureInfo.InvariantCulture), "/")
                 If Len(strArr(0)) = 1 Then strArr(0) = "0" & strArr(0)
                 If Len(strArr(1)) = 1 Then strArr(1) = "0" & strArr(1)
                 strDate = strArr(2) & "-" & strArr(0) & "-" & strArr(1)
@@ -366,8 +366,10 @@ Public Class clsLogFile : Implements IDisposable
 
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
-            ' Only the references are dropped; the streams are not closed here. The Close methods
-            ' write the footer and close the file.
+            ' The streams are closed, so buffered lines are not lost; only the Close methods write
+            ' the footer.
+            If tsIn IsNot Nothing Then tsIn.Close()
+            If tsOut IsNot Nothing Then tsOut.Close()
             tsIn = Nothing
             tsOut = Nothing
         End If

@@ -167,7 +167,7 @@ Public Class clsStateKit_Web_Server
     Public Function GetDate() As Date
         Dim s As String
         Dim d As Date
-        Dim sw As IO.StreamReader
+        Dim sw As IO.StreamReader = Nothing
 
         With myLog
             .WriteLine("")
@@ -184,9 +184,10 @@ Public Class clsStateKit_Web_Server
                     myLog.WriteLine("" & Chr(9) & "From  -> " & myClassData.localDateFilename)
                     myLog.WriteLine("" & Chr(9) & "Value -> " & s)
                     d = CDate(s)
-                    sw.Close()
                 Catch ex As Exception
                     myLog.WriteError(ex.Message, "", "GetDate")
+                Finally
+                    If sw IsNot Nothing Then sw.Close()
                 End Try
             Else
                 myLog.WriteLine("" & Chr(9) & "-> Local Date file not found - using alternate date")

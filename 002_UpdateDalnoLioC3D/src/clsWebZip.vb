@@ -37,7 +37,8 @@ Public Class clsWebZip
       Dim responseStream As Stream = response.GetResponseStream
 
       Using responseReader As New StreamReader(responseStream)
-         While responseReader.Peek <> -1
+         ' EndOfStream waits for the next network read, where Peek gives -1 while data is pending.
+         While Not responseReader.EndOfStream
             If FilterType.Length > 0 Then
                result = responseReader.ReadLine
                If Path.GetExtension(result) = FilterType Then
@@ -104,9 +105,10 @@ Public Class clsWebZip
 
    Public Function DownloadFile(ByVal baseURLAddress As String, ByVal fileName As String, ByVal outPath As String) As String
       Try
-         Dim myClient As New WebClient With {.BaseAddress = baseURLAddress}
-         ' fileName is resolved relative to BaseAddress.
-         myClient.DownloadFile(fileName, outPath)
+         Using myClient As New WebClient With {.BaseAddress = baseURLAddress}
+            ' fileName is resolved relative to BaseAddress.
+            myClient.DownloadFile(fileName, outPath)
+         End Using
 
          If IO.File.Exists(outPath) Then
             Return ""
@@ -345,6 +347,7 @@ Public Class clsWebZip
 
    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
       If Not Me.disposedValue Then
+         If myZip IsNot Nothing Then myZip.Dispose()
       End If
       Me.disposedValue = True
    End Sub

@@ -114,7 +114,11 @@ Public Class clsWindowsShortcuts
                 'if we got an error, probably due to permissions, try moving it to personal desktop instead of common desktop
                 If ToPersonalDesktop = False Then
                     sPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), FileName)
-                    File.Copy(SourceShortCutPath, sPath, True)
+                    Try
+                        File.Copy(SourceShortCutPath, sPath, True)
+                    Catch exPersonal As Exception
+                        sReturn = exPersonal.Message
+                    End Try
                 End If
                 ' Success is judged by the file being present at the final path, not by the first
                 ' copy succeeding.
@@ -137,12 +141,8 @@ Public Class clsWindowsShortcuts
         Try
             Select Case ShortcutType
                 Case DesktopShortcutType.dstBoth
-                    Select Case True
-                        Case File.Exists(sPathPersonalDesktop)
-                            File.Delete(sPathPersonalDesktop)
-                        Case File.Exists(sPathCommonDesktop)
-                            File.Delete(sPathCommonDesktop)
-                    End Select
+                    If File.Exists(sPathPersonalDesktop) Then File.Delete(sPathPersonalDesktop)
+                    If File.Exists(sPathCommonDesktop) Then File.Delete(sPathCommonDesktop)
                 Case DesktopShortcutType.dstCommon
                     If File.Exists(sPathCommonDesktop) Then File.Delete(sPathCommonDesktop)
                 Case DesktopShortcutType.dstPersonal

@@ -15,16 +15,16 @@ Module modMain
     Public Const DEFAULT_STATEKITINI_FILE As String = "%AppData%\Autodesk\ApplicationPlugins\Wi25.1.bundle\Res\deploywiconfig.ini"
     Public Const DEFAULT_STATEKITDATE_FILE As String = "%AppData%\Autodesk\ApplicationPlugins\Wi25.1.bundle\Res\update2026.txt"
     Public Const DEFAULT_STATEKIT_SOURCEZIP As String =
-                    "http://cadstandards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip"
+                    "https://cadstandards.example/Content/doc/c3d-64bit/Stnd/MDU/WisDOTC3D2026.zip"
     Public Const DEFAULT_STATEKIT_DATEFILE As String =
-                     "http://cadstandards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt"
+                     "https://cadstandards.example/Content/doc/c3d-64bit/Stnd/MDU/update2026.txt"
     Public Const DEFAULT_ACAD_VERSION_ID As String = "R25.1"
     Public Const DEFAULT_ACAD_REGISTRY_FOLDER As String = "ACAD-9100:409"
     Public Const DEFAULT_HELP_FILE As String = "Update DalnoLio C3D - User's Guide.pdf"
     Public Const DEFAULT_DOWNLOADED_STANDARDS_SOURCE As String = "Stnd"
     Public Const DEFAULT_STATEKIT_HAS_APPS As Boolean = True
     Public Const DEFAULT_APPS_SOURCEZIP As String =
-                                                          "http://cadstandards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip"
+                                                          "https://cadstandards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip"
     Public Const DEFAULT_APPSFOLDER As String = "Apps"
     Public Const DEFAULT_APPS_ZIPFILENAME As String = "wisdotapps.zip"
     Public Const DEFAULT_APPS_SHORTCUT As String = "C:\DalnoLio\Stnd\Apps\DalnoLio Civil 3D Apps.lnk"

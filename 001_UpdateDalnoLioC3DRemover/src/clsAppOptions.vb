@@ -105,9 +105,8 @@ Public Class clsAppOptions
             For Each strCommandLine In System.Environment.GetCommandLineArgs
                 Select Case True
                     Case InStr(strCommandLine, "-ini", CompareMethod.Text) > 0
-                        ' A path that contains "=" is cut off at its second "=". An argument with
-                        ' no "=" raises IndexOutOfRangeException.
-                        Return Split(strCommandLine, "=")(1)
+                        ' The path is all that follows the first "="; without one no INI is named.
+                        Return If(InStr(strCommandLine, "=") > 0, Mid(strCommandLine, InStr(strCommandLine, "=") + 1), "")
                     Case InStr(strCommandLine, "-?", CompareMethod.Text) > 0
                         MsgBox(My.Application.Info.ProductName & " usage:" & vbCrLf &
                                "[-ini=<full path to parameter ini file>]Optional .ini file containing custom download and update settings")

@@ -125,7 +125,7 @@ Public Class clsCivil3D_Apps
         ' shortcut removal fails.
         RemoveIcon()
         Using myFiles As New clsFilesAndFolders()
-            ' Returns "" when the folder is deleted, otherwise the error text.
+            ' Returns True when the folder is deleted, False when it is missing or cannot be.
             If Not myFiles.DeleteFolder(myC3DAppParams.AppsFolder_InstallPath) Then
                 strError = "Error removing C3D Apps download"
                 myLog.WriteError(strError, "clsCivil3D_Apps", "PerformDownload")

@@ -30,7 +30,8 @@ Public Class clsAppOptions
                     Case InStr(CmdLine, KeySwitch & KeyIni, CompareMethod.Text) > 0
                         'Filename of downloaded update
                         '>----------------------------
-                        Return Split(CmdLine, "=")(1)
+                        ' The path is all that follows the first "="; without one no INI is named.
+                        Return If(InStr(CmdLine, "=") > 0, Mid(CmdLine, InStr(CmdLine, "=") + 1), "")
                     Case InStr(CmdLine, KeySwitch & "?", CompareMethod.Text) > 0
                         MsgBox(My.Application.Info.ProductName & " usage:" & vbCrLf &
                                 "[-ini=<full path to parameter ini file>]" &

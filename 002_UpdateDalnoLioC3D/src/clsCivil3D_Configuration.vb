@@ -375,6 +375,7 @@ Public Class clsCivil3D_Configuration
             End Using
             Return Result
         Catch ex As Exception
+            myLog.WriteError(ex.Message, "clsCivil3D_Configuration", "LoadIniSections")
             Return Nothing
         End Try
     End Function

@@ -156,7 +156,7 @@ Public Class clsFilesAndFolders
                     ' in the extension does not trigger a rename.
                     If newFilename.Contains(oldName) Then
                         newFilename = Path.Combine(outPath, GetFolderFromPath(FilesList(iFile)))
-                        baseName = newFilename.Replace(oldName, newName)
+                        baseName = Path.Combine(outPath, GetFolderFromPath(FilesList(iFile)).Replace(oldName, newName))
                         ' File.Move throws if a file with the new name already exists. The Catch
                         ' then ends the copy with a negative count.
                         File.Move(newFilename, baseName)
@@ -310,12 +310,13 @@ Public Class clsFilesAndFolders
                 ' and skip the whole subtree.
                 Directory.CreateDirectory(Path.Combine(outPath, newFolderName))
                 iSubCopy = CopyFolder(foldersList(iFile), Path.Combine(outPath, newFolderName), CreateFolder, OverwriteFiles)
-                iCopy += Math.Abs(iSubCopy)
+                ' A count already negated by a failed file copy stays negative as it grows.
+                If iCopy < 0 Then iCopy -= Math.Abs(iSubCopy) Else iCopy += Math.Abs(iSubCopy)
             Next iFile
         Catch ex As Exception
             ErrMsg = "CopyFolder Exception (create sub folders): " & ex.Message
             myLog.WriteError(ErrMsg, "", "")
-            iCopy = iCopy * -1
+            iCopy = -Math.Abs(iCopy)
         End Try
 
         Return iCopy

@@ -120,23 +120,25 @@ Public Class clsFormDialogs : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Each selected row becomes one string of all its cells joined by commas; cells "A", "B", "C"
-    ''' give "A,B,C". If an error occurs, the list is returned empty rather than partly filled.
+    ''' Each selected row, or each row when SelectedOnly is False, becomes one string of all its
+    ''' cells joined by commas; cells "A", "B", "C" give "A,B,C". If an error occurs, the list is
+    ''' returned empty rather than partly filled.
     ''' </summary>
     Public Function ListView_GetItems(lv As System.Windows.Forms.ListView, Optional SelectedOnly As Boolean = True) As List(Of String)
 
         Dim myList As New List(Of String)
 
         Try
-            If lv.SelectedItems.Count > 0 Then
+            Dim rows As List(Of ListViewItem) = If(SelectedOnly, lv.SelectedItems.Cast(Of ListViewItem)(), lv.Items.Cast(Of ListViewItem)()).ToList()
+            If rows.Count > 0 Then
 
-                For r As Integer = 0 To lv.SelectedItems.Count - 1
+                For r As Integer = 0 To rows.Count - 1
                     Dim strcolumns As String = ""
-                    For col As Integer = 0 To lv.SelectedItems(r).SubItems.Count - 1
+                    For col As Integer = 0 To rows(r).SubItems.Count - 1
                         If col = 0 Then
-                            strcolumns = lv.SelectedItems(r).SubItems(col).Text
+                            strcolumns = rows(r).SubItems(col).Text
                         Else
-                            strcolumns = strcolumns & "," & lv.SelectedItems(r).SubItems(col).Text
+                            strcolumns = strcolumns & "," & rows(r).SubItems(col).Text
                         End If
                     Next
                     myList.Add(strcolumns)

@@ -84,14 +84,14 @@ Public Class clsWebZip
          End If
 
          If Subject <> "" Then
-            Email = Email & "?subject=" & Subject
+            Email = Email & "?subject=" & Uri.EscapeDataString(Subject)
          End If
 
          If Body <> "" Then
             ' The body starts the query with "?" only when there is no subject. For example "a@b",
             ' "Hi", "Text" gives "mailto:a@b?subject=Hi&body=Text".
             Email = Email & IIf(Subject = "", "?", "&")
-            Email = Email & "body=" & Body
+            Email = Email & "body=" & Uri.EscapeDataString(Body)
          End If
 
          System.Diagnostics.Process.Start(Email)
@@ -123,10 +123,10 @@ Public Class clsWebZip
 
 
    Public Function DownloadFile(ByVal inFileURL As String, ByVal outFilePath As String) As String
-      Dim myClient As WebClient
+      Dim myClient As WebClient = Nothing
       Dim saveFolder As String = Path.GetDirectoryName(outFilePath)
       Try
-         If Not Directory.Exists(saveFolder) Then
+         If saveFolder.Length > 0 AndAlso Not Directory.Exists(saveFolder) Then
             Directory.CreateDirectory(saveFolder)
          End If
       Catch ex As Exception
@@ -149,6 +149,8 @@ Public Class clsWebZip
 
       Catch ex As Exception
          Return ("Downloading File Exception: " & ex.Message())
+      Finally
+         If myClient IsNot Nothing Then myClient.Dispose()
       End Try
    End Function
 
@@ -287,7 +289,7 @@ Public Class clsWebZip
    End Function
 
    Public Function AddToZipFile(ByVal fileName As String) As String
-      Dim res As String = False
+      Dim res As String = "AddToZipFile: File not found - " & fileName
       Try
          If File.Exists(fileName) Then
             ' The archive is saved after every single file.
@@ -330,7 +332,7 @@ Public Class clsWebZip
                ' For example "C:\Src\Std\a.ctb" with "C:\Src\" gives "Std\". Replace is
                ' case-sensitive, so the prefix must match case exactly.
                s = Replace(fileArray(i), sourcePathToRemove, "")
-               s = Replace(s, fn, "")
+               s = Left(s, s.Length - fn.Length)
                myZip.AddFile(fileArray(i), s)
             End If
          Next

@@ -37,7 +37,7 @@ Public Class clsWindowsSecurity
          myApp.WaitForExit()
       End If
 
-      myApp = Nothing
+      myApp.Dispose()
    End Sub
 
 #Region "IDisposable Support"

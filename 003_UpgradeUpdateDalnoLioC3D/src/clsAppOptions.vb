@@ -20,7 +20,8 @@ Public Class clsAppOptions
             For Each CmdLine As String In Environment.GetCommandLineArgs
                 Select Case True
                     Case InStr(CmdLine, KeySwitch & KeyIni, CompareMethod.Text) > 0
-                        Return Split(CmdLine, "=")(1)
+                        ' The path is all that follows the first "="; without one no INI is named.
+                        Return If(InStr(CmdLine, "=") > 0, Mid(CmdLine, InStr(CmdLine, "=") + 1), "")
                     Case InStr(CmdLine, KeySwitch & "?", CompareMethod.Text) > 0
                         MsgBox(My.Application.Info.ProductName & " usage:" & vbCrLf &
                                 "[-ini=<full path to parameter ini file>]" &

@@ -237,7 +237,7 @@ Public Class clsAppOptions
             BuildDefaultDictionary()
             Exit Sub
         Else
-            Using myDefaults As New clsIniFile
+            Using myIniFile As New clsIniFile
                 Dim strSection As String = INI_SECTION_GLOBAL, intVersion As Integer
 
                 myLog.WriteLine(vbTab & "-> Global Settings")
@@ -245,13 +245,13 @@ Public Class clsAppOptions
                     .DefaultIniFile = iniFilename
                     ' The stored value lands in a Boolean field, so it must convert as one:
                     ' True/False in any case, or a number. Other text throws InvalidCastException.
-                    .UpdateInSilentMode = myDefaults.GetINIString(iniFilename, strSection, "UpdateInSilentMode", "False")
+                    .UpdateInSilentMode = myIniFile.GetINIString(iniFilename, strSection, "UpdateInSilentMode", "False")
                     myLog.WriteLine(vbTab & vbTab & ">>> UpdateInSilentMode = " & .UpdateInSilentMode.ToString)
-                    .StartUpdateAutomatically = myDefaults.GetINIString(iniFilename, strSection, "StartUpdateAutomatically", "False")
+                    .StartUpdateAutomatically = myIniFile.GetINIString(iniFilename, strSection, "StartUpdateAutomatically", "False")
                     myLog.WriteLine(vbTab & vbTab & ">>> StartUpdateAutomatically = " & .StartUpdateAutomatically.ToString)
-                    .AddDesktopIcon = myDefaults.GetINIString(iniFilename, strSection, "AddDesktopIcon", "True")
+                    .AddDesktopIcon = myIniFile.GetINIString(iniFilename, strSection, "AddDesktopIcon", "True")
                     myLog.WriteLine(vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
-                    .SupportedVersions = myDefaults.GetINIString(iniFilename, strSection, "SupportedVersions", "2026")
+                    .SupportedVersions = myIniFile.GetINIString(iniFilename, strSection, "SupportedVersions", "2026")
                     myLog.WriteLine(vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
                     ' Example: "2025, 2026" gives 2025 and 2026 once trimmed. A trailing comma
                     ' yields an empty entry, which fails conversion to Integer.
@@ -260,17 +260,17 @@ Public Class clsAppOptions
                     For I As Integer = LBound(arrSourceVersions) To UBound(arrSourceVersions)
                         myVersionList.Add(Trim(arrSourceVersions(I)))
                     Next
-                    .DownloadsFolder = myDefaults.GetINIString(iniFilename, strSection, "DownloadsFolder", "C:\DalnoLio\Downloads")
+                    .DownloadsFolder = myIniFile.GetINIString(iniFilename, strSection, "DownloadsFolder", "C:\DalnoLio\Downloads")
                     myLog.WriteLine(vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
-                    .StateKitHomeFolder = myDefaults.GetINIString(iniFilename, strSection, "StateKitHomeFolder", "C:\DalnoLio\Stnd")
+                    .StateKitHomeFolder = myIniFile.GetINIString(iniFilename, strSection, "StateKitHomeFolder", "C:\DalnoLio\Stnd")
                     myLog.WriteLine(vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
-                    .WhatsNewURL = myDefaults.GetINIString(iniFilename, strSection, "WhatsNewURL", "")
+                    .WhatsNewURL = myIniFile.GetINIString(iniFilename, strSection, "WhatsNewURL", "")
                     myLog.WriteLine(vbTab & vbTab & ">>> WhatsNewURL = " & .WhatsNewURL)
                     ' HelpURL is always the guide beside the executable and is never read from the
                     ' INI.
                     .HelpURL = IO.Path.Combine(My.Application.Info.DirectoryPath, "Update DalnoLio C3D - User's Guide.pdf")
                     myLog.WriteLine(vbTab & vbTab & ">>> HelpURL = " & .HelpURL)
-                    .StateKit_HasApps = myDefaults.GetINIString(iniFilename, strSection, "StateKit_HasApps", True)
+                    .StateKit_HasApps = myIniFile.GetINIString(iniFilename, strSection, "StateKit_HasApps", True)
                     myLog.WriteLine(vbTab & vbTab & ">>> StateKit_HasApps = " & .StateKit_HasApps.ToString)
                 End With
 
@@ -286,11 +286,11 @@ Public Class clsAppOptions
                         .IsUpdatePending = False
 
                         'Civil 3D Path
-                        .Civil3DPath = myDefaults.GetINIString(iniFilename, strSection, "Civil3DPath", DefaultCivil3DPath(intVersion))
+                        .Civil3DPath = myIniFile.GetINIString(iniFilename, strSection, "Civil3DPath", DefaultCivil3DPath(intVersion))
                         myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D Path = " & .Civil3DPath)
 
                         'Storm and Sanitary Path
-                        .StormAndSanitaryPath = myDefaults.GetINIString(iniFilename, strSection, "StormAndSanitaryPath", DefaultStormAndSanitaryPath(intVersion))
+                        .StormAndSanitaryPath = myIniFile.GetINIString(iniFilename, strSection, "StormAndSanitaryPath", DefaultStormAndSanitaryPath(intVersion))
                         myLog.WriteLine(vbTab & vbTab & ">>> Storm and Sanitary Path = " & .StormAndSanitaryPath)
                         ' Set before the installed flags below are read, so any INI path override
                         ' is in place when they are taken.
@@ -306,12 +306,12 @@ Public Class clsAppOptions
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D " & .VersionYear.ToString & " is not installed")
                             myLog.WriteLine(vbTab & vbTab & "    Remaining values for this version will be ignored")
                         Else
-                            .Update = myDefaults.GetINIString(iniFilename, strSection, "Update", "True")
+                            .Update = myIniFile.GetINIString(iniFilename, strSection, "Update", "True")
                             myLog.WriteLine(vbTab & vbTab & ">>> Update = " & .Update.ToString)
-                            .AddDesktopIcon = myDefaults.GetINIString(iniFilename, strSection, "AddDesktopIcon", "True")
+                            .AddDesktopIcon = myIniFile.GetINIString(iniFilename, strSection, "AddDesktopIcon", "True")
                             myLog.WriteLine(vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
 
-                            .ForceUpdate = myDefaults.GetINIString(iniFilename, strSection, "ForceUpdate", "False")
+                            .ForceUpdate = myIniFile.GetINIString(iniFilename, strSection, "ForceUpdate", "False")
                             myLog.WriteLine(vbTab & vbTab & ">>> ForceUpdate = " & .ForceUpdate.ToString)
                             ' Silent mode and auto-start come only from the global section, never
                             ' from the per-version section.
@@ -320,28 +320,28 @@ Public Class clsAppOptions
                             .StartUpdateAutomatically = iniGlobal.StartUpdateAutomatically
                             myLog.WriteLine(vbTab & vbTab & ">>> StartUpdateAutomatically = " & .StartUpdateAutomatically.ToString)
 
-                            .UpdateGroupPolicy = myDefaults.GetINIString(iniFilename, strSection, "UpdateGroupPolicy", "False")
+                            .UpdateGroupPolicy = myIniFile.GetINIString(iniFilename, strSection, "UpdateGroupPolicy", "False")
                             myLog.WriteLine(vbTab & vbTab & ">>> UpdateGroupPolicy = " & .UpdateGroupPolicy.ToString)
 
                             'Script to run after download
-                            .ScriptToRunAfterDownload = myDefaults.GetINIString(iniFilename, strSection, "ScriptToRunAfterDownload", "")
+                            .ScriptToRunAfterDownload = myIniFile.GetINIString(iniFilename, strSection, "ScriptToRunAfterDownload", "")
                             myLog.WriteLine(vbTab & vbTab & ">>> ScriptToRunAfterDownload = " & .ScriptToRunAfterDownload)
 
                             'Script to run before Download
-                            .ScriptToRunBeforeDownload = myDefaults.GetINIString(iniFilename, strSection, "ScriptToRunBeforeDownload", "")
+                            .ScriptToRunBeforeDownload = myIniFile.GetINIString(iniFilename, strSection, "ScriptToRunBeforeDownload", "")
                             myLog.WriteLine(vbTab & vbTab & ">>> ScriptToRunBeforeDownload = " & .ScriptToRunBeforeDownload)
 
                             'Script to run after Update
-                            .ScriptToRunAfterUpdate = myDefaults.GetINIString(iniFilename, strSection, "ScriptToRunAfterUpdate", "")
+                            .ScriptToRunAfterUpdate = myIniFile.GetINIString(iniFilename, strSection, "ScriptToRunAfterUpdate", "")
                             myLog.WriteLine(vbTab & vbTab & ">>> ScriptToRunAfterUpdate = " & .ScriptToRunAfterUpdate)
 
                             'Script to run before Update
-                            .ScriptToRunBeforeUpdate = myDefaults.GetINIString(iniFilename, strSection, "ScriptToRunBeforeUpdate", "")
+                            .ScriptToRunBeforeUpdate = myIniFile.GetINIString(iniFilename, strSection, "ScriptToRunBeforeUpdate", "")
                             myLog.WriteLine(vbTab & vbTab & ">>> ScriptToRunBeforeUpdate = " & .ScriptToRunBeforeUpdate)
 
-                            .StateKitProfileName = myDefaults.GetINIString(iniFilename, strSection, "ProfileName", "2026wisdot")
+                            .StateKitProfileName = myIniFile.GetINIString(iniFilename, strSection, "ProfileName", "2026wisdot")
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKitProfileName = " & .StateKitProfileName)
-                            .StateKit_SourceZIP = myDefaults.GetINIString(iniFilename, strSection, "StateKit_SourceZIP", "http://standards.example/Content/doc/c3d-64bit/Stnd/2026/WisDOTC3D2026.zip")
+                            .StateKit_SourceZIP = myIniFile.GetINIString(iniFilename, strSection, "StateKit_SourceZIP", "http://standards.example/Content/doc/c3d-64bit/Stnd/2026/WisDOTC3D2026.zip")
                             Using myWinShortCuts As New clsWindowsShortcuts
                                 ' Only SourceZIP, DateFile and Ini_Deployed have environment
                                 ' variables expanded. Other paths are used as written.
@@ -349,18 +349,18 @@ Public Class clsAppOptions
                             End Using
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKit_SourceZIP = " & .StateKit_SourceZIP)
 
-                            .StateKit_DateFile = myDefaults.GetINIString(iniFilename, strSection, "StateKit_DateFile", "http://standards.example/Content/doc/c3d-64bit/Stnd/2026/update2026.txt")
+                            .StateKit_DateFile = myIniFile.GetINIString(iniFilename, strSection, "StateKit_DateFile", "http://standards.example/Content/doc/c3d-64bit/Stnd/2026/update2026.txt")
                             Using myWinShortCuts As New clsWindowsShortcuts
                                 .StateKit_DateFile = myWinShortCuts.ExpandEnvironmentVariable(.StateKit_DateFile)
                             End Using
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKit_DateFile = " & .StateKit_DateFile)
 
                             'Redirect for Downloaded Standards files
-                            .StateKitFolder_Download = myDefaults.GetINIString(iniFilename, strSection, "StateKitFolder_Download", "DalnoLio_" & intVersion.ToString)
+                            .StateKitFolder_Download = myIniFile.GetINIString(iniFilename, strSection, "StateKitFolder_Download", "DalnoLio_" & intVersion.ToString)
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKitFolder_Download = " & .StateKitFolder_Download)
-                            .StateKitIni_Download = myDefaults.GetINIString(iniFilename, strSection, "StateKitIni_Download", "Stnd\C3D2026_Local\C3D_bundle\Wi25.1.bundle\Res\deploywiconfig.ini")
+                            .StateKitIni_Download = myIniFile.GetINIString(iniFilename, strSection, "StateKitIni_Download", "Stnd\C3D2026_Local\C3D_bundle\Wi25.1.bundle\Res\deploywiconfig.ini")
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKitIni_Download = " & .StateKitIni_Download)
-                            .StateKitIni_Deployed = myDefaults.GetINIString(iniFilename, strSection, "StateKitIni_Deployed", "C:\ProgramData\Autodesk\ApplicationPlugins\Wi25.1.bundle\Res\deploywiconfig.ini")
+                            .StateKitIni_Deployed = myIniFile.GetINIString(iniFilename, strSection, "StateKitIni_Deployed", "C:\ProgramData\Autodesk\ApplicationPlugins\Wi25.1.bundle\Res\deploywiconfig.ini")
                             Using myWinShortCuts As New clsWindowsShortcuts
                                 .StateKitIni_Deployed = myWinShortCuts.ExpandEnvironmentVariable(.StateKitIni_Deployed)
                             End Using
@@ -373,19 +373,19 @@ Public Class clsAppOptions
                             .StateKit_DateFile_Download = IO.Path.Combine(App_Temp_Path, strDateFilename)
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKit_DateFile_Download = " & .StateKit_DateFile_Download)
                             myLog.WriteLine(vbTab & vbTab & ">>> StateKit_DateFile_Deployed = " & .StateKit_DateFile_Deployed)
-                            .Downloaded_Standards_Source = myDefaults.GetINIString(iniFilename, strSection, "Downloaded_Standards_Source", "Stnd")
+                            .Downloaded_Standards_Source = myIniFile.GetINIString(iniFilename, strSection, "Downloaded_Standards_Source", "Stnd")
                             myLog.WriteLine(vbTab & vbTab & ">>> Downloaded_Standards_Source = " & .Downloaded_Standards_Source)
 
-                            .RegistryTextFile_Download = myDefaults.GetINIString(iniFilename, strSection, "RegistryTextFile_Download", "")
+                            .RegistryTextFile_Download = myIniFile.GetINIString(iniFilename, strSection, "RegistryTextFile_Download", "")
                             myLog.WriteLine(vbTab & vbTab & ">>> RegistryTextFile_Download = " & .RegistryTextFile_Download)
 
                             ' The version ID and the registry folder come from sections keyed by
                             ' year, e.g. "2026=R25.1", not from the per-version section.
-                            .Civil3DVersionID = myDefaults.GetINIString(iniFilename, INI_SECTION_VERSION, intVersion.ToString, "R25.1")
+                            .Civil3DVersionID = myIniFile.GetINIString(iniFilename, INI_SECTION_VERSION, intVersion.ToString, "R25.1")
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D Version ID = " & .Civil3DVersionID)
-                            .Civil3DRegistryFolder = myDefaults.GetINIString(iniFilename, INI_SECTION_REGISTRY, intVersion.ToString, "ACAD-9100:409")
+                            .Civil3DRegistryFolder = myIniFile.GetINIString(iniFilename, INI_SECTION_REGISTRY, intVersion.ToString, "ACAD-9100:409")
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil 3D Registry Folder = " & .Civil3DRegistryFolder)
-                            .Civil3D_Shortcut = myDefaults.GetINIString(iniFilename, strSection, "Civil3D_Shortcut", "")  'Shortcut to Civil 3D
+                            .Civil3D_Shortcut = myIniFile.GetINIString(iniFilename, strSection, "Civil3D_Shortcut", "")  'Shortcut to Civil 3D
                             myLog.WriteLine(vbTab & vbTab & ">>> Civil3D_Shortcut = " & .Civil3D_Shortcut)
 
                         End If

@@ -58,15 +58,15 @@ Public Class clsCivil3D_Apps
         myLog.WriteLine("Initializing C3D Apps from ini file")
         myLog.WriteLine(vbTab & "-> " & iniFilename)
         If System.IO.File.Exists(iniFilename) Then
-            Using myDefaults As New clsIniFile
+            Using myIniFile As New clsIniFile
                 Dim strSection As String = INI_SECTION_APPS
                 With myC3DAppParams
                     .IniFilename = iniFilename
-                    .AppsFolder = myDefaults.GetINIString(iniFilename, strSection, "AppsFolder", "Apps")
+                    .AppsFolder = myIniFile.GetINIString(iniFilename, strSection, "AppsFolder", "Apps")
                     myLog.WriteLine(vbTab & vbTab & ">>> AppsFolder = " & .AppsFolder.ToString)
-                    .Apps_SourceZip = myDefaults.GetINIString(iniFilename, strSection, "Apps_SourceZip", "http://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip")
+                    .Apps_SourceZip = myIniFile.GetINIString(iniFilename, strSection, "Apps_SourceZip", "http://standards.example/Content/doc/c3d-64bit/Stnd/Apps/wisdotapps.zip")
                     myLog.WriteLine(vbTab & vbTab & ">>> Apps_SourceZip = " & .Apps_SourceZip.ToString)
-                    .AppsShortcut = myDefaults.GetINIString(iniFilename, strSection, "AppsShortcut", "C:\DalnoLio\Stnd\Apps\DalnoLio Civil 3D Apps.lnk")
+                    .AppsShortcut = myIniFile.GetINIString(iniFilename, strSection, "AppsShortcut", "C:\DalnoLio\Stnd\Apps\DalnoLio Civil 3D Apps.lnk")
                     myLog.WriteLine(vbTab & vbTab & ">>> AppsShortcut = " & .AppsShortcut.ToString)
                 End With
             End Using

@@ -69,8 +69,8 @@ Public Class clsCivil3D_Initalization
             .ProfileMetric = Replace(C3D_METRIC_PROFILE, "YYYY", VersionYear.ToString)
             .ProfileOther = Replace(C3D_OTHER_PROFILE, "YYYY", VersionYear.ToString)
             ProfilePath = Replace(PROFILE_PATH, "YYYY", VersionYear.ToString)
-            Using zz As New clsWindowsShortcuts
-                ProfilePath = zz.ExpandEnvironmentVariable(ProfilePath)
+            Using myShortcuts As New clsWindowsShortcuts
+                ProfilePath = myShortcuts.ExpandEnvironmentVariable(ProfilePath)
             End Using
 
         End With
@@ -93,8 +93,8 @@ Public Class clsCivil3D_Initalization
             .ProfileOther = Replace(C3D_OTHER_PROFILE, "YYYY", VersionYear.ToString)
 
             ProfilePath = Replace(PROFILE_PATH, "YYYY", VersionYear.ToString)
-            Using zz As New clsWindowsShortcuts
-                ProfilePath = zz.ExpandEnvironmentVariable(ProfilePath)
+            Using myShortcuts As New clsWindowsShortcuts
+                ProfilePath = myShortcuts.ExpandEnvironmentVariable(ProfilePath)
             End Using
         End With
     End Sub
@@ -140,10 +140,10 @@ Public Class clsCivil3D_Initalization
     ''' 2024\acad.exe".
     ''' </summary>
     Public Function IsCivil3DRunning(VersionYear As Integer) As Boolean
-        Dim myProcesses As List(Of String) = GetActiveCivil3DPaths()
+        Dim processPaths As List(Of String) = GetActiveCivil3DPaths()
 
-        For Each zz As String In myProcesses
-            If InStr(zz, VersionYear.ToString) > 0 Then Return True
+        For Each processPath As String In processPaths
+            If InStr(processPath, VersionYear.ToString) > 0 Then Return True
 
         Next
 
@@ -213,7 +213,7 @@ Public Class clsCivil3D_Initalization
     ''' <returns></returns>
     Public Function StopCivil3D(Optional ByVal AllVersions As Boolean = False) As Boolean
         Dim cPath As String
-        Dim hold As Boolean = False
+        Dim isMatch As Boolean = False
         ' Nothing to stop counts as success.
         If Not IsCivil3DRunning() Then Return True
 
@@ -225,14 +225,14 @@ Public Class clsCivil3D_Initalization
                 Catch ex As Exception
                     Return False 'cannot read which release the process is
                 End Try
-                hold = False
+                isMatch = False
                 If AllVersions Then
-                    hold = True
+                    isMatch = True
                 Else
                     ' Same year-substring rule as IsCivil3DRunning(VersionYear).
-                    If InStr(cPath, myC3D.VersionYear.ToString) > 0 Then hold = True
+                    If InStr(cPath, myC3D.VersionYear.ToString) > 0 Then isMatch = True
                 End If
-                If hold Then
+                If isMatch Then
                     Try
                         myProcess.Kill()
                     Catch ex As Exception
@@ -315,8 +315,8 @@ Public Class clsCivil3D_Initalization
                                       "Autodesk\C3D " & myC3D.VersionYear.ToString & "\enu\Support\Profiles\" & ProfileName)
         Try
             If Directory.Exists(PathName) Then
-                Using zF As New clsFilesAndFolders
-                    zF.DeleteFolder(PathName)
+                Using myFolder As New clsFilesAndFolders
+                    myFolder.DeleteFolder(PathName)
                 End Using
             End If
         Catch
@@ -421,7 +421,7 @@ Public Class clsCivil3D_Initalization
     ''' </summary>
     Public Function StopSSA(Optional ByVal AllVersions As Boolean = False) As Boolean
         Dim cPath As String
-        Dim hold As Boolean = False
+        Dim isMatch As Boolean = False
 
         If Not IsSSARunning() Then Return True
 
@@ -433,14 +433,14 @@ Public Class clsCivil3D_Initalization
                 Catch ex As Exception
                     Return False 'cannot read which release the process is
                 End Try
-                hold = False
+                isMatch = False
                 If AllVersions Then
-                    hold = True
+                    isMatch = True
                 Else
-                    If InStr(cPath, myC3D.VersionYear.ToString) > 0 Then hold = True
+                    If InStr(cPath, myC3D.VersionYear.ToString) > 0 Then isMatch = True
                 End If
 
-                If hold Then
+                If isMatch Then
                     Try
                         myProcess.Kill()
                     Catch ex As Exception

@@ -167,7 +167,7 @@ Public Class clsStateKit_Web_Server
     Public Function GetDate() As Date
         Dim s As String
         Dim d As Date
-        Dim sw As IO.StreamReader = Nothing
+        Dim reader As IO.StreamReader = Nothing
 
         With myLog
             .WriteLine("")
@@ -178,16 +178,16 @@ Public Class clsStateKit_Web_Server
 
             If IO.File.Exists(myClassData.localDateFilename) Then
                 Try
-                    sw = New IO.StreamReader(myClassData.localDateFilename)
+                    reader = New IO.StreamReader(myClassData.localDateFilename)
                     ' Only the first line of the file is read as the date.
-                    s = sw.ReadLine()
+                    s = reader.ReadLine()
                     myLog.WriteLine("" & Chr(9) & "From  -> " & myClassData.localDateFilename)
                     myLog.WriteLine("" & Chr(9) & "Value -> " & s)
                     d = CDate(s)
                 Catch ex As Exception
                     myLog.WriteError(ex.Message, "", "GetDate")
                 Finally
-                    If sw IsNot Nothing Then sw.Close()
+                    If reader IsNot Nothing Then reader.Close()
                 End Try
             Else
                 myLog.WriteLine("" & Chr(9) & "-> Local Date file not found - using alternate date")

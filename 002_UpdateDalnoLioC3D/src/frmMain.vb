@@ -57,8 +57,8 @@ Public Class frmMain
         Dim sResult As String
         Dim strC3DList As List(Of String)
 
-        Using a As New clsFormDialogs
-            strC3DList = a.ListView_GetItems(lvCivil3DVersions, True)
+        Using myDialogs As New clsFormDialogs
+            strC3DList = myDialogs.ListView_GetItems(lvCivil3DVersions, True)
         End Using
 
         If strC3DList.Count = 0 Then
@@ -217,8 +217,8 @@ Public Class frmMain
     End Sub
 
     Private Sub lvCivil3DVersions_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvCivil3DVersions.SelectedIndexChanged
-        Using a As New clsFormDialogs
-            a.ListView_UnSelectDisabledLine(lvCivil3DVersions)
+        Using myDialogs As New clsFormDialogs
+            myDialogs.ListView_UnSelectDisabledLine(lvCivil3DVersions)
         End Using
     End Sub
 

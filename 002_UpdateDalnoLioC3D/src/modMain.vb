@@ -135,11 +135,11 @@ Module modMain
         lsVersion = New List(Of String)
         mylist = myAppOptions.VersionList
 
-        For Each dVar In mylist
+        For Each iVersion In mylist
             'set the selected Civil 3D version
-            myVersionOptions = myAppOptions.GetVersionOptions(dVar)
-            myC3DConfig.SetVersion(dVar)
-            myC3DInit.SetAlternateVersionPath(dVar, myVersionOptions.Civil3DPath, myVersionOptions.StormAndSanitaryPath)
+            myVersionOptions = myAppOptions.GetVersionOptions(iVersion)
+            myC3DConfig.SetVersion(iVersion)
+            myC3DInit.SetAlternateVersionPath(iVersion, myVersionOptions.Civil3DPath, myVersionOptions.StormAndSanitaryPath)
 
             ' The list is reused, so it is emptied for each version.
             lsVersion.Clear()
@@ -179,7 +179,7 @@ Module modMain
             ' listed.
             If bStatus Then
                 ' The six entries are positional and are added as one row in this order.
-                lsVersion.Add("Civil 3D " & dVar.ToString)
+                lsVersion.Add("Civil 3D " & iVersion.ToString)
                 lsVersion.Add(myC3DInit.IsCivil3DInstalled.ToString)
                 lsVersion.Add(myC3DInit.IsCivil3DInitialized.ToString)
                 lsVersion.Add(sStatus)

@@ -89,7 +89,7 @@ Public Class clsAppOptions
         End With
 
         myVersionList.Clear()
-        myVersionList.Add(CType("2026", Integer))
+        myVersionList.Add(CInt(DEFAULT_VERSION))
 
         For Each VersionYear In myVersionList
             myLog.WriteLine(vbTab & "-> Dictionary for: " & VersionYear.ToString)
@@ -103,7 +103,7 @@ Public Class clsAppOptions
 
                 .VersionYear = VersionYear
 
-                .NewestUpdateDate = CType("01/01/1900", Date)
+                .NewestUpdateDate = CDate(DATE_MIN)
                 .IsCivil3DInstalled = myC3DInit.IsCivil3DInstalled
                 .IsUpdatePending = False
 

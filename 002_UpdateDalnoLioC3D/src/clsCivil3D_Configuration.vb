@@ -187,7 +187,7 @@ Public Class clsCivil3D_Configuration
     Public Function IsUpToDate() As Boolean
         Using myDate As New clsDateFunctions
             If myDate.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, myIniParamsDeployed.LastUpdateInstalled) Then
-                If myDate.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If myDate.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate(clsDateFunctions.DATE_MIN)) Then
                     Return False
                 Else
                     Return True
@@ -219,7 +219,7 @@ Public Class clsCivil3D_Configuration
     Public ReadOnly Property DeployedDate As String
         Get
             Using myDate As New clsDateFunctions
-                If myDate.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If myDate.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate(clsDateFunctions.DATE_MIN)) Then
                     Return ""
                 Else
                     Return myIniParamsDeployed.LastUpdateInstalled.ToShortDateString
@@ -316,7 +316,7 @@ Public Class clsCivil3D_Configuration
     Private Function ClearIniParameters() As IniParameters
         Dim myParameters As New IniParameters
         With myParameters
-            .LastUpdateInstalled = CDate("01/01/1900")
+            .LastUpdateInstalled = CDate(clsDateFunctions.DATE_MIN)
             .StateKitVersion = ""
             .UpdatePath = ""
             .FileRemoveList = ""

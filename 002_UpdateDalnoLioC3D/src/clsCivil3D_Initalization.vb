@@ -275,7 +275,7 @@ Public Class clsCivil3D_Initalization
         ' The profile is checked only after each 20 s wait, so this takes at least 20 s and at
         ' most 60 s. It exits early once Profile.aws exists.
         For i As Integer = 1 To 3
-            Threading.Thread.Sleep(20000) ' wait for the default profile to appear
+            Threading.Thread.Sleep(SLEEP_VALUE) ' wait for the default profile to appear
             If DefaultProfileExists() Then Exit For
         Next
 

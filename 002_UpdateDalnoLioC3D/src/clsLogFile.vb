@@ -57,10 +57,10 @@ Public Class clsLogFile : Implements IDisposable
                 tsOut.WriteLine("!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!")
                 tsOut.WriteLine("End of log file for: " &
                                 My.Application.Info.Title)
-                tsOut.WriteLine("" & vbTab & "Version: " &
+                tsOut.WriteLine(vbTab & "Version: " &
                                 My.Application.Info.Version.ToString())
-                tsOut.WriteLine("" & vbTab & "Date: " & Now.ToLongDateString)
-                tsOut.WriteLine("" & vbTab & "Time: " & Now.ToLongTimeString)
+                tsOut.WriteLine(vbTab & "Date: " & Now.ToLongDateString)
+                tsOut.WriteLine(vbTab & "Time: " & Now.ToLongTimeString)
                 tsOut.WriteLine("!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!")
                 tsOut.WriteLine("")
                 tsOut.Close()
@@ -196,13 +196,13 @@ Public Class clsLogFile : Implements IDisposable
             tsOut.WriteLine("!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!")
             tsOut.WriteLine("Log file for: " &
                             My.Application.Info.Title)
-            tsOut.WriteLine("" & vbTab & "Version: " &
+            tsOut.WriteLine(vbTab & "Version: " &
                             My.Application.Info.Version.ToString())
-            tsOut.WriteLine("" & vbTab & "Name: " & mvarFileName)
-            tsOut.WriteLine("" & vbTab & "Date: " & Now.ToLongDateString)
-            tsOut.WriteLine("" & vbTab & "Time: " & Now.ToLongTimeString)
-            tsOut.WriteLine("" & vbTab & "User: " & Environment.UserName)
-            tsOut.WriteLine("" & vbTab & "Computer: " & My.Computer.Name)
+            tsOut.WriteLine(vbTab & "Name: " & mvarFileName)
+            tsOut.WriteLine(vbTab & "Date: " & Now.ToLongDateString)
+            tsOut.WriteLine(vbTab & "Time: " & Now.ToLongTimeString)
+            tsOut.WriteLine(vbTab & "User: " & Environment.UserName)
+            tsOut.WriteLine(vbTab & "Computer: " & My.Computer.Name)
             tsOut.WriteLine("!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!!")
             tsOut.WriteLine("")
             tsOut.WriteLine("")
@@ -294,7 +294,7 @@ Public Class clsLogFile : Implements IDisposable
             ' Routines are listed oldest first, because the Collection enumerates in the order
             ' they were added.
             For Each strRoutine In myCallStack
-                tsOut.WriteLine(Chr(9) & strRoutine)
+                tsOut.WriteLine(vbTab & strRoutine)
             Next strRoutine
             tsOut.WriteLine("")
             tsOut.WriteLine("")

@@ -141,9 +141,9 @@ Public Class clsStateKit_Web_Server
                         ' zipVersion keeps the INI value while zipDate stays the alternate date. A
                         ' missing VERSION key gives "----"; a missing file gives "".
                         zipVersion = ini.GetINIString(myClassData.localDateFilename, "DATE_VERSION", "VERSION", "----")
-                        myLog.WriteLine("" & Chr(9) & "From  -> " & myClassData.localDateFilename)
-                        myLog.WriteLine("" & Chr(9) & "Date Value -> " & s)
-                        myLog.WriteLine("" & Chr(9) & "Version Value -> " & zipVersion)
+                        myLog.WriteLine(vbTab & "From  -> " & myClassData.localDateFilename)
+                        myLog.WriteLine(vbTab & "Date Value -> " & s)
+                        myLog.WriteLine(vbTab & "Version Value -> " & zipVersion)
                         ' CDate uses the current culture, so the DATE text must match the
                         ' machine's date format. A failed parse is only logged.
                         zipDate = CDate(s)
@@ -152,7 +152,7 @@ Public Class clsStateKit_Web_Server
                     myLog.WriteError(ex.Message, "", "GetDateAndVersion")
                 End Try
             Else
-                myLog.WriteLine("" & Chr(9) & "-> Local Date file not found - using alternate date")
+                myLog.WriteLine(vbTab & "-> Local Date file not found - using alternate date")
             End If
 
             .WriteLine("Reading Complete")
@@ -181,8 +181,8 @@ Public Class clsStateKit_Web_Server
                     reader = New IO.StreamReader(myClassData.localDateFilename)
                     ' Only the first line of the file is read as the date.
                     s = reader.ReadLine()
-                    myLog.WriteLine("" & Chr(9) & "From  -> " & myClassData.localDateFilename)
-                    myLog.WriteLine("" & Chr(9) & "Value -> " & s)
+                    myLog.WriteLine(vbTab & "From  -> " & myClassData.localDateFilename)
+                    myLog.WriteLine(vbTab & "Value -> " & s)
                     d = CDate(s)
                 Catch ex As Exception
                     myLog.WriteError(ex.Message, "", "GetDate")
@@ -190,7 +190,7 @@ Public Class clsStateKit_Web_Server
                     If reader IsNot Nothing Then reader.Close()
                 End Try
             Else
-                myLog.WriteLine("" & Chr(9) & "-> Local Date file not found - using alternate date")
+                myLog.WriteLine(vbTab & "-> Local Date file not found - using alternate date")
             End If
 
             .WriteLine("Reading Complete")
@@ -207,7 +207,7 @@ Public Class clsStateKit_Web_Server
     ''' </summary>
     Private Function GetAlternateDate() As Date
         Dim d As Date = CDate("01/01/1900")
-        myLog.WriteLine("" & Chr(9) & "-> Checking alternate date")
+        myLog.WriteLine(vbTab & "-> Checking alternate date")
         Try
 
             Select Case True
@@ -225,7 +225,7 @@ Public Class clsStateKit_Web_Server
             ' An error keeps the date reached so far and is only logged.
             myLog.WriteError(ex.Message, "clsWeb-Server", "GetAlternateDate")
         End Try
-        myLog.WriteLine("" & Chr(9) & "-> Alternate Date: " & d.ToShortDateString())
+        myLog.WriteLine(vbTab & "-> Alternate Date: " & d.ToShortDateString())
 
         Return d
     End Function
@@ -246,10 +246,10 @@ Public Class clsStateKit_Web_Server
 
         With myLog
             .WriteLine("")
-            .WriteLine("" & Chr(9) & "Downloading file:")
-            .WriteLine("" & Chr(9) & Chr(9) & "From  -> " & WebPath)
-            .WriteLine("" & Chr(9) & Chr(9) & "To    -> " & LocalPath)
-            .WriteLine("" & Chr(9) & Chr(9) & "Start -> " & Date.Now.ToLongTimeString)
+            .WriteLine(vbTab & "Downloading file:")
+            .WriteLine(vbTab & vbTab & "From  -> " & WebPath)
+            .WriteLine(vbTab & vbTab & "To    -> " & LocalPath)
+            .WriteLine(vbTab & vbTab & "Start -> " & Date.Now.ToLongTimeString)
         End With
 
         Try
@@ -266,7 +266,7 @@ Public Class clsStateKit_Web_Server
         Using myZip As New clsWebZip
             s = myZip.DownloadFile(WebPath, LocalPath)
         End Using
-        myLog.WriteLine("" & Chr(9) & "End   -> " & Date.Now.ToLongTimeString)
+        myLog.WriteLine(vbTab & "End   -> " & Date.Now.ToLongTimeString)
         ' On failure both paths are appended to the returned text. An empty string means success.
         If s.Length > 0 Then
             s = s & vbNewLine & WebPath & vbNewLine & LocalPath
@@ -354,10 +354,10 @@ Public Class clsStateKit_Web_Server
 
         With myLog
             .WriteLine("")
-            .WriteLine("" & Chr(9) & "Copying file:")
-            .WriteLine("" & Chr(9) & Chr(9) & "From  -> " & WebPath)
-            .WriteLine("" & Chr(9) & Chr(9) & "To    -> " & LocalPath)
-            .WriteLine("" & Chr(9) & Chr(9) & "Start -> " & Date.Now.ToLongTimeString)
+            .WriteLine(vbTab & "Copying file:")
+            .WriteLine(vbTab & vbTab & "From  -> " & WebPath)
+            .WriteLine(vbTab & vbTab & "To    -> " & LocalPath)
+            .WriteLine(vbTab & vbTab & "Start -> " & Date.Now.ToLongTimeString)
         End With
 
         Try
@@ -392,10 +392,10 @@ Public Class clsStateKit_Web_Server
             .WriteLine("")
             .WriteLine("------------------------------------------------------")
             .WriteLine("Unzipping zip file:")
-            .WriteLine("" & Chr(9) & "Zip File  -> " & ZipFilename)
-            .WriteLine("" & Chr(9) & "To Folder -> " & UnZipPath)
+            .WriteLine(vbTab & "Zip File  -> " & ZipFilename)
+            .WriteLine(vbTab & "To Folder -> " & UnZipPath)
 
-            .WriteLine("" & Chr(9) & "Start -> " & Date.Now.ToLongTimeString)
+            .WriteLine(vbTab & "Start -> " & Date.Now.ToLongTimeString)
         End With
 
         ' Returns "" on success; any error text is logged before returning.
@@ -403,7 +403,7 @@ Public Class clsStateKit_Web_Server
             result = myZip.UnZipFile(ZipFilename, UnZipPath)
         End Using
 
-        myLog.WriteLine("" & Chr(9) & "End   -> " & Date.Now.ToLongTimeString)
+        myLog.WriteLine(vbTab & "End   -> " & Date.Now.ToLongTimeString)
         If result.Length > 0 Then
             myLog.WriteError(result, "", "")
         End If

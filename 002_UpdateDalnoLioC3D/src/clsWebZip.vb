@@ -191,7 +191,7 @@ Public Class clsWebZip
             For Each e In zipfile
                s = Path.Combine(unzipPath, e.FileName)
                If VERBOSE_LOG_FILE Then
-                  myLog.WriteLine(Chr(9) & e.FileName)
+                  myLog.WriteLine(vbTab & e.FileName)
                   myDialog.ProgressUpdate("Extracting Package Files", Path.GetFileName(s))
                Else
                   myDialog.ProgressUpdate("", "")
@@ -199,7 +199,7 @@ Public Class clsWebZip
                ' Entries whose path resolves outside unzipPath (e.g. "..\x") are skipped and
                ' logged rather than extracted.
                If Not IsWithinFolder(unzipPath, e.FileName) Then
-                  myLog.WriteLine(Chr(9) & "Skipped entry outside extraction folder: " & e.FileName)
+                  myLog.WriteLine(vbTab & "Skipped entry outside extraction folder: " & e.FileName)
                   Continue For
                End If
                If IO.File.Exists(s) Then
@@ -233,13 +233,13 @@ Public Class clsWebZip
             Dim e As ZipEntry
             For Each e In zipfile
                If VERBOSE_LOG_FILE Then
-                  myLog.WriteLine(Chr(9) & e.FileName)
+                  myLog.WriteLine(vbTab & e.FileName)
                   myDialog.ProgressUpdate("Extracting Package Files", e.FileName)
                Else
                   myDialog.ProgressUpdate("", "")
                End If
                If Not IsWithinFolder(unzipPath, e.FileName) Then
-                  myLog.WriteLine(Chr(9) & "Skipped entry outside extraction folder: " & e.FileName)
+                  myLog.WriteLine(vbTab & "Skipped entry outside extraction folder: " & e.FileName)
                   Continue For
                End If
                e.Extract(unzipPath, ExtractExistingFileAction.OverwriteSilently)

@@ -401,7 +401,7 @@ Public Class clsAppOptions
     ''' <remarks>Returns copy of structure; not a reference</remarks>
     Public Function GetVersionOptions(ByVal VersionYear As Integer) As VersionOptions
         Try
-            Return CType(myAppDict.Item(VersionYear), VersionOptions)
+            Return myAppDict.Item(VersionYear)
         Catch
             Return Nothing
         End Try

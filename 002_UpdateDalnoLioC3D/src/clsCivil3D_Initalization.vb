@@ -129,7 +129,7 @@ Public Class clsCivil3D_Initalization
     Public Function IsCivil3DRunning() As Boolean
         Try
             ' Matches on the process name alone, so any running release counts.
-            Return IIf((Process.GetProcessesByName(C3D_EXE_NAME).Length > 0), True, False)
+            Return Process.GetProcessesByName(C3D_EXE_NAME).Length > 0
         Catch
             Return False
         End Try
@@ -394,7 +394,7 @@ Public Class clsCivil3D_Initalization
 
     Public Function IsSSARunning() As Boolean
         Try
-            Return IIf((Process.GetProcessesByName(SSA_EXE_NAME).Length > 0), True, False)
+            Return Process.GetProcessesByName(SSA_EXE_NAME).Length > 0
         Catch
             Return False
         End Try

@@ -14,11 +14,11 @@ Public Class clsDateFunctions
     ''' Strictly later. Equal dates give False.
     ''' </summary>
     Public Function IsDateNewer(ByVal Date1 As Date, ByVal Date2 As Date) As Boolean
-        Return IIf(Date1 > Date2, True, False)
+        Return Date1 > Date2
     End Function
 
     Public Function AreDatesEqual(ByVal Date1 As Date, ByVal Date2 As Date) As Boolean
-        Return IIf(Date1 = Date2, True, False)
+        Return Date1 = Date2
     End Function
 
     ''' <summary>

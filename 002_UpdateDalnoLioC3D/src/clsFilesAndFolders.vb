@@ -78,8 +78,7 @@ Public Class clsFilesAndFolders
         ' Trims the path, turns "/" into "\" and replaces "*", "<", ">" and "?" with "-". For
         ' example, " a/b*c? " becomes "a\b-c-". Other characters such as ":" and "|" are left
         ' unchanged.
-        Dim outPath = inPath.Trim().Replace("/", "\").Replace("*", "-").Replace(">", "-").Replace("<", "-").Replace("?", "-")
-        Return outPath
+        Return inPath.Trim().Replace("/", "\").Replace("*", "-").Replace(">", "-").Replace("<", "-").Replace("?", "-")
     End Function
 
     Public Function CreateFolderFromTemplate(ByVal templatePath As String, ByVal outputPath As String, ByVal templateFolderName As String, ByVal newFolderName As String) As Boolean
@@ -110,7 +109,7 @@ Public Class clsFilesAndFolders
 
     Public Function CopyFolder(ByVal inPath As String, ByVal outPath As String, oldName As String, newName As String, Optional MakeWritable As Boolean = True) As Integer
         Dim ErrMsg As String = ""
-        Dim iFile As Integer, jFile As Integer
+        Dim iFile As Integer
         Dim iCopy As Integer = 0
         Dim iSubCopy As Integer = 0
         Dim FilesList() As String, foldersList() As String
@@ -210,7 +209,7 @@ Public Class clsFilesAndFolders
     ''' <returns></returns>
     Public Function CopyFolder(ByVal inPath As String, ByVal outPath As String, Optional CreateFolder As Boolean = True, Optional OverwriteFiles As Boolean = True) As Integer
         Dim ErrMsg As String = ""
-        Dim iFile As Integer, jFile As Integer
+        Dim iFile As Integer
         Dim iCopy As Integer = 0
         Dim iSubCopy As Integer = 0
         Dim newFilename As String
@@ -328,7 +327,7 @@ Public Class clsFilesAndFolders
     ''' <param name="inPath"></param>
     ''' <returns></returns>
     Public Function DeleteFolder(ByVal inPath As String) As Boolean
-        Dim iFile As Integer, jFolder As Integer
+        Dim iFile As Integer
         Dim FoldersList() As String, FilesList() As String
 
         Try
@@ -338,17 +337,14 @@ Public Class clsFilesAndFolders
 
             FilesList = Directory.GetFiles(inPath)
             FoldersList = Directory.GetDirectories(inPath)
-            Dim FolderName As String
 
             For iFile = LBound(FilesList) To UBound(FilesList)
-                FolderName = GetFolderFromPath(FilesList(iFile))
                 ' File.Delete fails on read-only files, so the flag is cleared first.
                 SetFileReadOnly(FilesList(iFile), False)
                 File.Delete(FilesList(iFile))
             Next iFile
 
             For iFile = LBound(FoldersList) To UBound(FoldersList)
-                FolderName = GetFolderFromPath(FoldersList(iFile))  'foldername only
                 SetFolderReadAccess(FoldersList(iFile), False)
                 Call DeleteFolder(FoldersList(iFile))
             Next iFile
@@ -371,8 +367,8 @@ Public Class clsFilesAndFolders
         Dim retVal As Boolean = False
         If Not Directory.Exists(inPath) Then Return retVal
 
-        Dim dirList As List(Of System.String)
-        dirList = New List(Of System.String)(IO.Directory.EnumerateDirectories(inPath, "*", SearchOption.AllDirectories))
+        Dim dirList As List(Of String)
+        dirList = New List(Of String)(IO.Directory.EnumerateDirectories(inPath, "*", SearchOption.AllDirectories))
         Dim dirArray() As String = dirList.ToArray
 
         ' The list is walked backwards because each child path comes after its parent in the
@@ -405,8 +401,8 @@ Public Class clsFilesAndFolders
         ' subfolders.
         If SearchString.Length = 0 Then Return DeleteFolders(inPath)
 
-        Dim FolderList As List(Of System.String)
-        FolderList = New List(Of System.String)(IO.Directory.EnumerateDirectories(inPath, "*", SearchOption.AllDirectories))
+        Dim FolderList As List(Of String)
+        FolderList = New List(Of String)(IO.Directory.EnumerateDirectories(inPath, "*", SearchOption.AllDirectories))
         StartParentLen = StartParentPath.Length
         Dim DoRemove As Boolean = False
         Dim FolderArray() As String = FolderList.ToArray
@@ -458,8 +454,8 @@ Public Class clsFilesAndFolders
         Dim retVal As Boolean = False
         If Not Directory.Exists(inPath) Then Return retVal
 
-        Dim FilesList As List(Of System.String)
-        FilesList = New List(Of System.String)(IO.Directory.EnumerateFiles(inPath, "*.*", SearchOption.AllDirectories))
+        Dim FilesList As List(Of String)
+        FilesList = New List(Of String)(IO.Directory.EnumerateFiles(inPath, "*.*", SearchOption.AllDirectories))
 
         For Each outFile In FilesList
             If File.Exists(outFile) Then
@@ -482,12 +478,12 @@ Public Class clsFilesAndFolders
         Dim retVal As Boolean = False
         If Not Directory.Exists(inPath) Then Return retVal
 
-        Dim FilesList As List(Of System.String)
+        Dim FilesList As List(Of String)
         ' The pattern is "*" followed by FileType, so ".dwg" becomes "*.dwg". With a
         ' three-character extension, Windows also matches longer extensions that start with it, so
         ' ".xls" also catches ".xlsx". Read-only flags are not cleared here, so deleting those
         ' files fails and the failure is ignored.
-        FilesList = New List(Of System.String)(IO.Directory.EnumerateFiles(inPath, "*" & FileType, SearchOption.AllDirectories))
+        FilesList = New List(Of String)(IO.Directory.EnumerateFiles(inPath, "*" & FileType, SearchOption.AllDirectories))
 
         For Each outFile In FilesList
             If File.Exists(outFile) Then
@@ -594,7 +590,7 @@ Public Class clsFilesAndFolders
                             ' Only the file name part may hold wildcards; it becomes the GetFiles
                             ' search pattern within the folder part. GetFiles is outside the Try, so a
                             ' missing folder raises an exception to the caller.
-                            Dim MyFiles = System.Linq.Enumerable.ToList(Of String)(System.IO.Directory.GetFiles(SearchPath, Filename))
+                            Dim MyFiles = System.IO.Directory.GetFiles(SearchPath, Filename).ToList()
                             Try
                                 For Each tempFile In MyFiles
                                     If File.Exists(tempFile) Then

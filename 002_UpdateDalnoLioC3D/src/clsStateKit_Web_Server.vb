@@ -58,8 +58,7 @@ Public Class clsStateKit_Web_Server
         Get
             ' File.Exists returns False for an empty or unset path, so this is False until
             ' SetVersionYear has run.
-            Dim result As Boolean = IO.File.Exists(myClassData.localZipFilename)
-            Return result
+            Return IO.File.Exists(myClassData.localZipFilename)
         End Get
     End Property
     Public ReadOnly Property LocalZipFilename() As String
@@ -313,8 +312,7 @@ Public Class clsStateKit_Web_Server
         '   set the correct download path, and act appropriately.
         '
         'Latest Release year has the Zip file stored on the DALNOLIO Server
-        Dim zipPath As String = ""
-        zipPath = myClassData.webZipFilename
+        Dim zipPath As String = myClassData.webZipFilename
 
         Dim pType As clsFilesAndFolders.PathType
         Try

@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports Remover = Update_DalnoLio_C3D___Remover
 
 ''' <summary>
-''' Jobs 7 and 8 of the remover, through its frmMain, on a kit that the updater deployed first.
+''' The remover's start and Remove, through its frmMain, on a kit that the updater deployed first.
 ''' </summary>
 Public Class RemoverTests
 
@@ -23,7 +23,6 @@ Public Class RemoverTests
         End Try
     End Function
 
-    ' Job 7
     <Fact>
     Public Sub Start_ReadsTheOptionsAndTheAppsSettings()
         Dim pc As New Machine()
@@ -41,7 +40,7 @@ Public Class RemoverTests
         Assert.Contains("End of log file for: Update DalnoLio C3D - Remover", log)
     End Sub
 
-    ' Job 8, with the registry profile found under the default PROFILE_FOLDERS, and a section whose
+    ' With the registry profile found under the default PROFILE_FOLDERS, and a section whose
     ' Target is blank passed over
     <Fact>
     Public Sub Remove_TakesAwayAllThatTheUpdaterDeployed()

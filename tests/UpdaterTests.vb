@@ -2,7 +2,8 @@ Imports Microsoft.Win32
 Imports Updater = Update_DalnoLio_C3D
 
 ''' <summary>
-''' Jobs 1 to 6 of the updater, through its frmMain, and the rules they rest on.
+''' The updater's start, Install, Refresh, automatic run, pages and detailed log, through its
+''' frmMain, and the rules they rest on.
 ''' </summary>
 Public Class UpdaterTests
 
@@ -18,7 +19,7 @@ Public Class UpdaterTests
         Return (From cell As ListViewItem.ListViewSubItem In form.lvCivil3DVersions.Items(0).SubItems Select cell.Text).ToArray()
     End Function
 
-    ' Job 1, and Exit of job 6
+    ' Start and scan, then Exit
     <Fact>
     Public Sub Start_ListsInstalledVersionWithItsPendingUpdateSelected()
         Dim pc As New Machine()
@@ -41,7 +42,7 @@ Public Class UpdaterTests
         Assert.Contains("End of log file for: Update DalnoLio C3D", pc.Log("Update DalnoLio C3D"))
     End Sub
 
-    ' Job 2, on a computer where Civil 3D and Storm and Sanitary were never started
+    ' On a computer where Civil 3D and Storm and Sanitary were never started
     <Fact>
     Public Sub Install_DeploysTheSelectedVersionAndCloses()
         Dim pc As New Machine(initialized:=False)
@@ -71,7 +72,6 @@ Public Class UpdaterTests
         Assert.Equal({"gpupdate /force"}, File.ReadAllLines(policyLog))
     End Sub
 
-    ' Job 3
     <Fact>
     Public Sub Refresh_DeploysFromTheDownloadedZipWithoutDownloading()
         Dim pc As New Machine()
@@ -85,7 +85,7 @@ Public Class UpdaterTests
         Assert.DoesNotContain("-> From: ", pc.Log("Update DalnoLio C3D"))
     End Sub
 
-    ' Job 4, with the kit copied from a LAN path
+    ' With the kit copied from a LAN path
     <Fact>
     Public Sub SilentAutomaticStart_InstallsPendingVersionsAndCloses()
         Dim pc As New Machine()
@@ -102,7 +102,7 @@ Public Class UpdaterTests
         Assert.True(File.Exists(pc.DeployedIni))
     End Sub
 
-    ' Job 5. Mono here cannot hand a page or a PDF to the desktop's opener, so each button's target
+    ' Mono here cannot hand a page or a PDF to the desktop's opener, so each button's target
     ' is a script that notes that it was opened.
     <Fact>
     Public Sub WhatsNewAndHelp_OpenTheirPages()
@@ -123,7 +123,6 @@ Public Class UpdaterTests
         Assert.Equal({"help", "whatsnew"}, File.ReadAllLines(pc.P("opened.txt")).OrderBy(Function(line) line))
     End Sub
 
-    ' Job 6
     <Fact>
     Public Sub DetailedLog_ListsEachFileUnzippedAndCopied()
         Dim pc As New Machine()

@@ -1,7 +1,7 @@
 Imports Upgrader = Upgrade_Update_DalnoLio_C3D
 
 ''' <summary>
-''' Job 9 of the upgrader, through its frmMain, which upgrades as it loads.
+''' The upgrader, through its frmMain, which upgrades as it loads.
 ''' </summary>
 Public Class UpgraderTests
 
@@ -35,7 +35,6 @@ Public Class UpgraderTests
         End Try
     End Function
 
-    ' Job 9
     <Fact>
     Public Sub Start_CopiesTheUpgradedProgramsIntoTheInstallFolder()
         Dim pc As New Machine()
